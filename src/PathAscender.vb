@@ -1,0 +1,51 @@
+Namespace BRALATO
+Module PathAscender
+    ''' <summary>
+    ''' 有効なディレクトリを探す関数
+    ''' </summary>
+    ''' <param name="primaryPath">優先的に使用されるパス</param>
+    ''' <param name="fallbackPath">primary_pathが無効であった場合に使用されるパス</param>
+    Public Function ResolveValidDirectory(primaryPath As String, Optional fallbackPath As String = Nothing) As String
+
+        '★優先パスをチェック
+        Dim resolvedPath As String = FindExistingDirectory(primaryPath)
+        If (resolvedPath IsNot Nothing) Then
+            Return resolvedPath
+        End If
+
+        '★フォールバックパスをチェック
+        If Not String.IsNullOrWhiteSpace(fallbackPath) Then
+            resolvedPath = FindExistingDirectory(fallbackPath)
+            If resolvedPath IsNot Nothing Then
+                Return resolvedPath
+            End If
+        End If
+
+        '★どちらも見つからなかった場合
+        return Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
+    End Function
+
+    ''' <summary>
+    ''' 指定パスから親ディレクトリに向かってeistするディレクトリがあるか探す関数
+    ''' </summary>
+    ''' <param name="iPath">iniファイルに設定されているパス</param>
+    ''' <returns>有効なディレクトリが見つかればそのパス、なければNothing</returns>
+    Private Function FindExistingDirectory(iPath As String) As String
+        ' Any exception while probing is treated as not found.
+        Try
+            Dim currentPath As String = iPath
+            ' Climbs one level per pass, e.g. missing "C:\a\b\c" tries "C:\a\b" and then "C:\a".
+            ' GetDirectoryName gives Nothing at a root, which ends the loop.
+            While Not String.IsNullOrWhiteSpace(currentPath)
+                If System.IO.Directory.Exists(currentPath) Then
+                    Return currentPath
+                End If
+                currentPath = System.IO.Path.GetDirectoryName(currentPath)
+            End While
+        Catch ex As Exception
+        End Try
+        Return Nothing
+    End Function
+
+End Module
+End Namespace
