@@ -145,7 +145,7 @@ Module Common1
         ' key must not be Nothing and matching ignores case. Unknown keys give
         ' Environment.NewLine.
         Select Case key.ToLowerInvariant()
-            Case "crlf" : Return Environment.NewLine
+            Case "crlf" : Return vbCrLf
             ' The Char is widened to a one-character String by the implicit conversion.
             Case "lf" : Return System.Convert.ToChar(&HA)
             Case "cr" : Return System.Convert.ToChar(&HD)
@@ -192,7 +192,7 @@ Module Common1
                                                     End If
 
                                                     ' 相対パスから絶対パスに変換（Markdownファイルのディレクトリ基準）
-                                                    Dim absPath As String = System.IO.Path.GetFullPath(origPath, currentDirectory)
+                                                    Dim absPath As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(currentDirectory, origPath))
 
                                                     ' webRootPathをベースにウェブパスに変換
                                                     Dim webPath As String

@@ -15,7 +15,11 @@ Partial Public Class F010_Main
         fi.dwFlags = FLASHW_ALL Or FLASHW_TIMERNOFG
         fi.uCount = 5 ' 点滅回数
         fi.dwTimeout = 0 ' タスクバーに設定されている間隔
-        FlashWindowEx(fi)
+        Try
+            FlashWindowEx(fi)
+        Catch ex As Exception
+            ' user32 が無い環境（Mono）では点滅しない
+        End Try
     End Sub
 
     ' ユーザー設定のタブインデックス (運用時はユーザーに見せないため非表示)
@@ -111,7 +115,7 @@ Partial Public Class F010_Main
             Try
                 Threading.Thread.Sleep(100)
                 Me.Invoke(Sub()
-                              pnlShortcut.Visible = ShortcutViewManager.Load(lvwShortcutView, xmlPath)
+                              ShortcutViewManager.Load(lvwShortcutView, xmlPath)
                           End Sub)
                 Exit For
             Catch ex As Exception
@@ -182,7 +186,7 @@ Partial Public Class F010_Main
         End If
     End Sub
 
-    Private Sub QuitToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub QuitToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles QuitToolStripMenuItem.Click
         Me.Close()
     End Sub
 
@@ -264,7 +268,7 @@ Partial Public Class F010_Main
         End Try
     End Sub
 
-    Private Sub txtEditor_TextChanged(sender As Object, e As EventArgs)
+    Private Sub txtEditor_TextChanged(sender As Object, e As EventArgs) Handles txtEditor.TextChanged
         ' Restarting the timer on every change means the preview renders only after typing pauses
         ' for one full interval.
         UpdateTimer.Stop()

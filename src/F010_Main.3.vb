@@ -10,86 +10,127 @@ Namespace BRALATO
 Partial Public Class F010_Main
     Inherits System.Windows.Forms.Form
 
-    Public Const APP_TITLE As String = "山田式 Markdown Viewer"
 
     '現在のmdファイルが存在するフォルダ
 
-    Private Sub ShowWebViewContextMenu(x As Integer, y As Integer,
-           hasSelection As Boolean, selectedText As String, selectedHtml As String,
-           imgSrc As String, linkHref As String, hasContent As Boolean)
+    '---------------------------------------------------------------------------
+    ' WebView2 コンテキストメニュー
+    '---------------------------------------------------------------------------
+    Private Sub ShowWebViewContextMenu(
+        x As Integer,
+        y As Integer,
+        hasSelection As Boolean,
+        selectedText As String,
+        selectedHtml As String,
+        imgSrc As String,
+        linkHref As String,
+        hasContent As Boolean
+    )
+        '右クリックの手前で更新された選択文字列
+        Dim selectedTextLocal As String = selectedText
+        ' The Click lambdas below capture these locals, so each item acts on the values present
+        ' when this menu was built.
+        Dim selectedHtmlLocal As String = selectedHtml
+        Dim imgSrcLocal As String = imgSrc
+        Dim linkHrefLocal As String = linkHref
 
-        ' Copies are captured by the click handlers and used when the menu item is clicked, not
-        ' when the menu is built.
-        Dim iText As String = selectedText
-        Dim iHtml As String = selectedHtml
-        Dim iImgSrc As String = imgSrc
-        Dim iLinkHref As String = linkHref
+        Dim menu As New ContextMenuStrip()
+        ' Every right-click builds a fresh menu; the field always refers to the latest one.
+        currentContextMenu = menu
 
-        Dim ctxMenu As New ContextMenuStrip()
-        currentContextMenu = ctxMenu
+        AppThemeUtil.ApplyThemeToContextMenu(
+            menu,
+            AppThemeUtil.IsEffectiveDark()
+        )
 
-        AppThemeUtil.ApplyThemeToContextMenu(ctxMenu, AppThemeUtil.IsEffectiveDark())
-
+        ' テキスト選択がある場合に「コピー」
         If hasSelection Then
-            Dim mnuCopy As New ToolStripMenuItem("コピー")
-            AddHandler mnuCopy.Click, Sub(s, ev)
-                                          Clipboard.SetText(iText)
-                                      End Sub
-            ctxMenu.Items.Add(mnuCopy)
+            Dim copyItem As New ToolStripMenuItem("コピー")
+            AddHandler copyItem.Click,
+                Sub(sender2 As Object, e2 As EventArgs)
+                    ' Clipboard errors, such as the clipboard being held by another process, are
+                    ' swallowed so the click simply has no effect.
+                    Try
+                        ' With HTML present, HTML Format and Unicode text go into one data object
+                        ' so the paste target can choose rich or plain text; True keeps the data
+                        ' on the clipboard after the application exits.
+                        If Not String.IsNullOrEmpty(selectedHtmlLocal) Then
+                            Dim htmlFormat As String =
+                                BuildClipboardHtmlFormat(selectedHtmlLocal)
+                            Dim dataObj As New DataObject()
+                            dataObj.SetData(DataFormats.Html, htmlFormat)
+                            dataObj.SetData(DataFormats.UnicodeText, selectedTextLocal)
+                            Clipboard.SetDataObject(dataObj, True)
+                        Else
+                            Clipboard.SetText(selectedTextLocal)
+                        End If
+                    Catch ex As Exception
+                    End Try
+                End Sub
+            menu.Items.Add(copyItem)
         End If
 
-        If Not String.IsNullOrEmpty(iImgSrc) Then
-            Dim mnuImg As New ToolStripMenuItem("画像をコピー")
-            AddHandler mnuImg.Click, Sub(s, ev)
-                                         Try
-                                             Dim uri As New Uri(iImgSrc)
-                                             ' Only file URIs are copied. Other image sources do
-                                             ' nothing, and a bad URI or an unreadable file is
-                                             ' reported in a message box.
-                                             If uri.IsFile Then
-                                                 Using img As Image = Image.FromFile(uri.LocalPath)
-                                                     Clipboard.SetImage(img)
-                                                 End Using
-                                             End If
-                                         Catch ex As Exception
-                                             MessageBox.Show("画像のコピーに失敗しました: " & ex.Message, "エラー",
-                                                             MessageBoxButtons.OK, MessageBoxIcon.Error)
-                                         End Try
-                                     End Sub
-            ctxMenu.Items.Add(mnuImg)
+        ' 画像を右クリックした場合に「画像をコピー」を追加
+        If Not String.IsNullOrEmpty(imgSrcLocal) Then
+            Dim copyImgItem As New ToolStripMenuItem("画像をコピー")
+            AddHandler copyImgItem.Click,
+                Sub(sender3 As Object, e3 As EventArgs)
+                    CopyImageFromWebView(imgSrcLocal)
+                End Sub
+            menu.Items.Add(copyImgItem)
         End If
 
-        If Not String.IsNullOrEmpty(iLinkHref) Then
-            Dim mnuLink As New ToolStripMenuItem("リンクアドレスをコピー")
-            AddHandler mnuLink.Click, Sub(s, ev)
-                                          Clipboard.SetText(iLinkHref)
-                                      End Sub
-            ctxMenu.Items.Add(mnuLink)
+        If Not String.IsNullOrEmpty(linkHrefLocal) Then
+            Dim copyLinkItem As New ToolStripMenuItem("リンクアドレスをコピー")
+            AddHandler copyLinkItem.Click,
+                Sub(sender4 As Object, e4 As EventArgs)
+                    Try
+                        Clipboard.SetText(linkHrefLocal)
+                    Catch ex As Exception
+                    End Try
+                End Sub
+            menu.Items.Add(copyLinkItem)
         End If
 
+        ' コンテンツがある場合に「印刷」「すべて選択」を追加
         If hasContent Then
-            ' The separator is added only after earlier items, so the menu never starts with a
-            ' separator.
-            If ctxMenu.Items.Count > 0 Then ctxMenu.Items.Add(New ToolStripSeparator())
-            Dim mnuPrint As New ToolStripMenuItem("印刷")
-            AddHandler mnuPrint.Click, Sub(s, ev) HandlePrintRequest()
-            ctxMenu.Items.Add(mnuPrint)
+            ' 既に項目がある場合はセパレータ
+            If menu.Items.Count > 0 Then
+                menu.Items.Add(New ToolStripSeparator())
+            End If
+            Dim printItem As New ToolStripMenuItem("印刷")
+            AddHandler printItem.Click,
+                Sub(sender2 As Object, e2 As EventArgs)
+                    PrintCurrentDocument()
+                End Sub
+            menu.Items.Add(printItem)
 
-            Dim mnuAll As New ToolStripMenuItem("すべて選択")
-            AddHandler mnuAll.Click, Sub(s, ev) SelectAllWebContent()
-            ctxMenu.Items.Add(mnuAll)
+            Dim selectAllItem As New ToolStripMenuItem("すべて選択")
+            AddHandler selectAllItem.Click,
+                Sub(sender2 As Object, e2 As EventArgs)
+                    ' selectAll runs inside the page, so it selects the rendered document, not the
+                    ' editor text.
+                    WebView21.ExecuteScriptAsync("document.execCommand('selectAll')")
+                End Sub
+            menu.Items.Add(selectAllItem)
         End If
 
-        ' When nothing applies (no selection, image, link or content), no menu is shown at all.
-        If ctxMenu.Items.Count = 0 Then Return
+        ' When there is no selection, image, link or content, no empty menu is shown.
+        If menu.Items.Count = 0 Then
+            Return
+        End If
 
-        ' The coordinates from the page are in 96-DPI units and are scaled to the control's
-        ' physical pixels. At 144 DPI the factor is 1.5, so (100, 40) maps to (150, 60).
-        Dim dpiFactor As Single = WebView21.DeviceDpi / 96.0F
-        Dim clientPoint As New Point(CInt(x * dpiFactor), CInt(y * dpiFactor))
-        Dim screenPoint As Point = WebView21.PointToScreen(clientPoint)
+        ' PerMonitorV2 環境の場合，表示スケーリング比を掛けて補正する
+        Dim scale As Single =
+            scaleFactor
+        Dim clientPoint As New Point(
+            CInt(x * scale),
+            CInt(y * scale)
+        )
+        Dim screenPoint As Point =
+            WebView21.PointToScreen(clientPoint)
 
-        ctxMenu.Show(screenPoint)
+        menu.Show(screenPoint)
     End Sub
 
     Private Function BuildClipboardHtmlFormat(htmlFragment As String) As String
@@ -446,7 +487,7 @@ Partial Public Class F010_Main
             currentEncoding = iEncoding
         End If
         If iEOL Is Nothing Then
-            currentEOL = Environment.NewLine
+            currentEOL = vbCrLf
         Else
             currentEOL = iEOL
         End If
@@ -454,7 +495,7 @@ Partial Public Class F010_Main
         ' CRLF must be folded to LF before lone CRs are replaced. Otherwise every CRLF would
         ' become two line breaks. For example, "a\r\nb\rc" becomes "a\nb\nc", and with a CRLF
         ' target it is written as "a\r\nb\r\nc".
-        iText = iText.Replace(Environment.NewLine, Convert.ToChar(10))
+        iText = iText.Replace(vbCrLf, Convert.ToChar(10))
         iText = iText.Replace(Convert.ToChar(13), Convert.ToChar(10))
         iText = iText.Replace(Convert.ToChar(10), currentEOL)
 
@@ -476,7 +517,7 @@ Partial Public Class F010_Main
         Using sr As New System.IO.StreamReader(iPath1, currentEncoding)
             iText = sr.ReadToEnd()
             '改行コードをLFに一時統一してからCRとCRLF、CRLFを統一する
-            iText = iText.Replace(Environment.NewLine, Convert.ToChar(10))
+            iText = iText.Replace(vbCrLf, Convert.ToChar(10))
             iText = iText.Replace(Convert.ToChar(13), Convert.ToChar(10))
             ' The editor always holds Environment.NewLine line breaks. The file's own EOL is kept
             ' in currentEOL for saving.
@@ -510,7 +551,7 @@ Partial Public Class F010_Main
         End If
     End Sub
 
-    Private Sub BtnLeftView_Click(sender As Object, e As EventArgs)
+    Private Sub BtnLeftView_Click(sender As Object, e As EventArgs) Handles BtnLeftView.Click
         ' The button's text doubles as the panel's state. "<<<" means it is currently shown.
         If BtnLeftView.Text = "<<<" Then
             'leftを非表示に
@@ -543,7 +584,7 @@ Partial Public Class F010_Main
         End If
     End Sub
 
-    Private Sub Panel5_Resize(sender As Object, e As EventArgs)
+    Private Sub Panel5_Resize(sender As Object, e As EventArgs) Handles Panel5.Resize
         ' A minimized window would report a collapsed width, so no width is recorded then.
         If Me.WindowState <> FormWindowState.Minimized Then
             ' Widths are recorded only while the editor is visible, so the collapsed button width
@@ -554,7 +595,7 @@ Partial Public Class F010_Main
         End If
     End Sub
 
-    Private Sub BtnTreeView_Click(sender As Object, e As EventArgs)
+    Private Sub BtnTreeView_Click(sender As Object, e As EventArgs) Handles BtnTreeView.Click
         If BtnTreeView.Text = "<<<" Then
             ChangeTreeView(False)
             'treeを非表示に
@@ -583,7 +624,7 @@ Partial Public Class F010_Main
         End If
     End Sub
 
-    Private Sub Panel11_Resize(sender As Object, e As EventArgs)
+    Private Sub Panel11_Resize(sender As Object, e As EventArgs) Handles Panel11.Resize
         If Me.WindowState <> FormWindowState.Minimized Then
             ' While the editor is hidden, Panel11 fills the area. Its width is then not a tree
             ' width and must not be stored.
@@ -595,7 +636,7 @@ Partial Public Class F010_Main
         End If
     End Sub
 
-    Private Sub BtnEditorView_Click(sender As Object, e As EventArgs)
+    Private Sub BtnEditorView_Click(sender As Object, e As EventArgs) Handles BtnEditorView.Click
         If BtnEditorView.Text = "<<<" Then
             ChangeEditorView(False)
         Else
@@ -632,7 +673,7 @@ Partial Public Class F010_Main
         End If
     End Sub
 
-    Private Sub CmbHistory_SelectedIndexChanged(sender As Object, e As EventArgs)
+    Private Sub CmbHistory_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CmbHistory.SelectedIndexChanged
         ' Setting CmbHistory.Text from code raises this event again, and this flag stops the
         ' handler from reopening the file.
         If isChangingText Then Exit Sub
@@ -757,10 +798,10 @@ Partial Public Class F010_Main
         loadHistory()
     End Sub
 
-    Private Sub FileToolStripMenuItem_DropDownOpening(sender As Object, e As EventArgs)
+    Private Sub FileToolStripMenuItem_DropDownOpening(sender As Object, e As EventArgs) Handles FileToolStripMenuItem.DropDownOpening
     End Sub
 
-    Private Sub Panel7_Paint(sender As Object, e As PaintEventArgs)
+    Private Sub Panel7_Paint(sender As Object, e As PaintEventArgs) Handles Panel7.Paint
         ' 枠線の色と太さを設定
         Dim borderColor As Color = Color.Black
         Dim borderWidth As Integer = 2 ' 任意の太さ
@@ -774,7 +815,7 @@ Partial Public Class F010_Main
         End Using
     End Sub
 
-    Private Sub MenuStrip1_Paint(sender As Object, e As PaintEventArgs)
+    Private Sub MenuStrip1_Paint(sender As Object, e As PaintEventArgs) Handles MenuStrip1.Paint
         ' 枠線の色と太さを設定
         Dim borderColor As Color = Color.Black
         Dim borderWidth As Integer = 2 ' 任意の太さ

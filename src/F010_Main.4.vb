@@ -15,7 +15,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub OpenToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub OpenToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles OpenToolStripMenuItem.Click
         Dim sDir As String = currentMdDirectory
         Dim dirHint As String = ""
         Dim treeSelectPath As String = ""
@@ -91,7 +91,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub SaveToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub SaveToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SaveToolStripMenuItem.Click
         ' The Save button stays disabled for 800 ms, and the timer tick turns it back on. This
         ' blocks rapid repeat saves.
         TsbSave.Enabled = False
@@ -122,7 +122,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub SaveAsToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub SaveAsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SaveAsToolStripMenuItem.Click
 
         Dim sfd = New SaveFileDialog()
         sfd.Filter = "マークダウン (*.md)|*.md"
@@ -149,7 +149,7 @@ Partial Public Class F010_Main
         currentMdDirectory = Path.GetDirectoryName(currentMdFile)
         addHistory(currentMdFile)
         ' The seed text shows the plain app title rather than a file name.
-        Me.Text = If(currentMdFile = Common1.getSeedTextPath(), APP_TITLE, System.IO.Path.GetFileNameWithoutExtension(currentMdFile) & " - サンプル式 Markdown Viewer")
+        Me.Text = If(currentMdFile = Common1.getSeedTextPath(), APP_TITLE, System.IO.Path.GetFileNameWithoutExtension(currentMdFile) & " - " & APP_TITLE)
         If LoadTreeViewEx(currentMdDirectory) Then
             TreeViewExpander.ExpandToPath(TreeView1, currentMdFile)
         End If
@@ -210,7 +210,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub CloseToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub CloseToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CloseToolStripMenuItem.Click
         ' Char 10 is a line feed, so the note appears on a second line.
         If AppMessageBox.Show($"テキストをクリアします。{Convert.ToChar(10)}※ファイルを開いている場合は閉じます。",
                               APP_TITLE,
@@ -253,7 +253,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub OpenBrowserToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub OpenBrowserToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles OpenBrowserToolStripMenuItem.Click
         ' Whitespace-only text opens nothing.
         If txtEditor.Text.Trim().Length = 0 Then Exit Sub
 
@@ -283,7 +283,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub AboutToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub AboutToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles AboutToolStripMenuItem.Click
         Using f As New F990_About
             f.ShowInTaskbar = False
             f.StartPosition = FormStartPosition.CenterScreen
@@ -302,8 +302,9 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub SettingToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub SettingToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SettingToolStripMenuItem.Click
         Using f As New F020_Setting()
+            f.SettingsTabIndex = SettingsTabIndex
             f.ShowInTaskbar = False
             f.StartPosition = FormStartPosition.CenterScreen
             With f
@@ -394,7 +395,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub HelpToolStripMenuItem1_Click(sender As Object, e As EventArgs)
+    Private Sub HelpToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles HelpToolStripMenuItem1.Click
         Dim rdPath = Common1.getReadmePath()
         If IO.File.Exists(rdPath) Then
             Try
@@ -416,7 +417,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub TsbOpen_Click(sender As Object, e As EventArgs)
+    Private Sub TsbOpen_Click(sender As Object, e As EventArgs) Handles TsbOpen.Click
         OpenToolStripMenuItem.PerformClick()
     End Sub
 
@@ -426,7 +427,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub TsbSave_Click(sender As Object, e As EventArgs)
+    Private Sub TsbSave_Click(sender As Object, e As EventArgs) Handles TsbSave.Click
         SaveToolStripMenuItem.PerformClick()
     End Sub
 
@@ -436,7 +437,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub TsbSaveAs_Click(sender As Object, e As EventArgs)
+    Private Sub TsbSaveAs_Click(sender As Object, e As EventArgs) Handles TsbSaveAs.Click
         SaveAsToolStripMenuItem.PerformClick()
     End Sub
 
@@ -447,7 +448,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub TsbClose_Click(sender As Object, e As EventArgs)
+    Private Sub TsbClose_Click(sender As Object, e As EventArgs) Handles TsbClose.Click
         CloseToolStripMenuItem.PerformClick()
     End Sub
 
@@ -458,7 +459,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub tsbOpenBrowser_Click(sender As Object, e As EventArgs)
+    Private Sub tsbOpenBrowser_Click(sender As Object, e As EventArgs) Handles tsbOpenBrowser.Click
         OpenBrowserToolStripMenuItem.PerformClick()
     End Sub
 
@@ -468,7 +469,7 @@ Partial Public Class F010_Main
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub tsbMoveUp_Click(sender As Object, e As EventArgs)
+    Private Sub tsbMoveUp_Click(sender As Object, e As EventArgs) Handles tsbMoveUp.Click
         If TreeView1.Nodes.Count <= 0 Then
             Exit Sub
         End If
@@ -533,7 +534,7 @@ Partial Public Class F010_Main
         ' The extension check ignores case, so .md and .MD both count. Missing files are dropped,
         ' and if none remain nothing happens.
         Dim validFiles As List(Of String) = (From f In iFiles Where Path.GetExtension(f).ToUpper = ".MD" AndAlso IO.File.Exists(f)).ToList
-        Dim current = Process.GetCurrentProcess().MainModule.FileName
+        Dim current = Application.ExecutablePath
         Dim selfPath As String = Path.GetFullPath(current)
 
         ' Only the first valid file opens in this window. Each further file starts another
@@ -562,7 +563,7 @@ Partial Public Class F010_Main
 
 
 #Region "Shortcut Filer [ Drag&Drop ]"
-    Private Sub lvwShortcutView_ItemDrag(sender As Object, e As ItemDragEventArgs)
+    Private Sub lvwShortcutView_ItemDrag(sender As Object, e As ItemDragEventArgs) Handles lvwShortcutView.ItemDrag
         If Control.MouseButtons = MouseButtons.Left Then
             lvwShortcutView.DoDragDrop(e.Item, DragDropEffects.Move)
         End If
@@ -578,7 +579,7 @@ Partial Public Class F010_Main
         lvwShortcutView.TopItem = lvwShortcutView.Items(newTop)
     End Sub
 
-    Private Sub lvwShortcutView_DragOver(sender As Object, e As DragEventArgs)
+    Private Sub lvwShortcutView_DragOver(sender As Object, e As DragEventArgs) Handles lvwShortcutView.DragOver
         Dim clientPoint = lvwShortcutView.PointToClient(New Point(e.X, e.Y))
         Dim targetIndex = lvwShortcutView.InsertionMark.NearestIndex(clientPoint)
 
@@ -615,7 +616,7 @@ Partial Public Class F010_Main
 
     End Sub
 
-    Private Sub lvwShortcutView_DragDrop(sender As Object, e As DragEventArgs)
+    Private Sub lvwShortcutView_DragDrop(sender As Object, e As DragEventArgs) Handles lvwShortcutView.DragDrop
         scrollTimer.Stop()
 
         ' Files from outside are added or updated one per path as "folder" or "file", and the list
@@ -672,14 +673,20 @@ Partial Public Class F010_Main
     End Sub
 
     Private Sub ScrollTimer_Tick(sender As Object, e As EventArgs)
-        If scrollDirection = -1 Then
-            SendMessage(lvwShortcutView.Handle, WM_VSCROLL, SB_LINEUP, 0)
-        ElseIf scrollDirection = 1 Then
-            SendMessage(lvwShortcutView.Handle, WM_VSCROLL, SB_LINEDOWN, 0)
-        End If
+        Try
+            If scrollDirection = -1 Then
+                ' 上にスクロール
+                SendMessage(lvwShortcutView.Handle, &H115, 0, 0) ' WM_VSCROLL, SB_LINEUP
+            ElseIf scrollDirection = 1 Then
+                ' 下にスクロール
+                SendMessage(lvwShortcutView.Handle, &H115, 1, 0) ' WM_VSCROLL, SB_LINEDOWN
+            End If
+        Catch ex As Exception
+            ' user32 が無い環境（Mono）ではスクロールしない
+        End Try
     End Sub
 
-    Private Sub lvwShortcutView_DragEnter(sender As Object, e As DragEventArgs)
+    Private Sub lvwShortcutView_DragEnter(sender As Object, e As DragEventArgs) Handles lvwShortcutView.DragEnter
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then
             ' External files get Link and internal items get Move. The drop handler branches on
             ' the same two formats.
@@ -692,12 +699,12 @@ Partial Public Class F010_Main
     End Sub
 
 
-    Private Sub lvwShortcutView_DragLeave(sender As Object, e As EventArgs)
+    Private Sub lvwShortcutView_DragLeave(sender As Object, e As EventArgs) Handles lvwShortcutView.DragLeave
         lvwShortcutView.InsertionMark.Index = -1
         scrollTimer.Stop()
     End Sub
 
-    Private Sub lvwShortcutView_MouseDown(sender As Object, e As MouseEventArgs)
+    Private Sub lvwShortcutView_MouseDown(sender As Object, e As MouseEventArgs) Handles lvwShortcutView.MouseDown
         ' 左クリック時のみドラッグ開始点を記録
         If e.Button = MouseButtons.Left Then
             dragStartPoint = New Point(e.X, e.Y)
@@ -705,7 +712,7 @@ Partial Public Class F010_Main
     End Sub
 
 
-    Private Sub lvwShortcutView_MouseMove(sender As Object, e As MouseEventArgs)
+    Private Sub lvwShortcutView_MouseMove(sender As Object, e As MouseEventArgs) Handles lvwShortcutView.MouseMove
         If e.Button = MouseButtons.Left AndAlso dragStartPoint <> Point.Empty Then
             Dim dx = Math.Abs(e.X - dragStartPoint.X)
             Dim dy = Math.Abs(e.Y - dragStartPoint.Y)
@@ -713,19 +720,19 @@ Partial Public Class F010_Main
         End If
     End Sub
 
-    Private Sub lvwShortcutView_MouseUp(sender As Object, e As MouseEventArgs)
+    Private Sub lvwShortcutView_MouseUp(sender As Object, e As MouseEventArgs) Handles lvwShortcutView.MouseUp
         ' マウスが離されたらドラッグ開始のフラグ解除
         dragStartPoint = Point.Empty
     End Sub
 
-    Private Sub lvwShortcutView_QueryContinueDrag(sender As Object, e As QueryContinueDragEventArgs)
+    Private Sub lvwShortcutView_QueryContinueDrag(sender As Object, e As QueryContinueDragEventArgs) Handles lvwShortcutView.QueryContinueDrag
         ' 右ボタンが押された場合
         If (e.KeyState And 2) = 2 Then
             e.Action = DragAction.Cancel
         End If
     End Sub
 
-    Private Sub lvwShortcutView_MouseDoubleClick(sender As Object, e As MouseEventArgs)
+    Private Sub lvwShortcutView_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles lvwShortcutView.MouseDoubleClick
         If e.Button = MouseButtons.Left Then
             If lvwShortcutView.SelectedItems.Count = 1 Then   ' シングル選択
                 ShortcutOpen()
@@ -738,7 +745,7 @@ Partial Public Class F010_Main
         EndShortcutViewBusy()
     End Sub
 
-    Private Sub tsbShortcutOpen_Click(sender As Object, e As EventArgs)
+    Private Sub tsbShortcutOpen_Click(sender As Object, e As EventArgs) Handles tsbShortcutOpen.Click
         ShortcutOpen()
     End Sub
 
@@ -767,7 +774,7 @@ Partial Public Class F010_Main
                 If System.IO.File.Exists(currentMdFile) Then
                     readMdFile(currentMdFile)
                     addHistory(currentMdFile)
-                    Me.Text = System.IO.Path.GetFileNameWithoutExtension(currentMdFile) & " - サンプル式 Markdown Viewer"
+                    Me.Text = System.IO.Path.GetFileNameWithoutExtension(currentMdFile) & " - " & APP_TITLE
                 End If
             End If
         End If
@@ -788,7 +795,7 @@ Partial Public Class F010_Main
     End Sub
 
 
-    Private Sub tsbShortcutAdd_Click(sender As Object, e As EventArgs)
+    Private Sub tsbShortcutAdd_Click(sender As Object, e As EventArgs) Handles tsbShortcutAdd.Click
         Dim itemTarget = ""
         ' With no file open, or only the seed text, the selected tree node's path is bookmarked
         ' instead.
@@ -803,7 +810,7 @@ Partial Public Class F010_Main
     End Sub
 
 
-    Private Sub tsbShortcutEdit_Click(sender As Object, e As EventArgs)
+    Private Sub tsbShortcutEdit_Click(sender As Object, e As EventArgs) Handles tsbShortcutEdit.Click
         If lvwShortcutView.SelectedItems.Count <= 0 Then Exit Sub
 
         Dim item = lvwShortcutView.SelectedItems(0)
@@ -838,7 +845,7 @@ Partial Public Class F010_Main
     End Sub
 
 
-    Private Sub tsbShortcutDelete_Click(sender As Object, e As EventArgs)
+    Private Sub tsbShortcutDelete_Click(sender As Object, e As EventArgs) Handles tsbShortcutDelete.Click
         ' 複数選択された ListViewItem を取得
         If AppMessageBox.Show("選択した項目を削除します。", "ショートカットを削除", MessageBoxButtons.OKCancel, MessageBoxIcon.Warning) <> DialogResult.OK Then Exit Sub
         ShortcutViewManager.RemoveSelectedItem(lvwShortcutView)

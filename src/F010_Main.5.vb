@@ -5,9 +5,8 @@ Partial Public Class F010_Main
 
     Inherits Form
 
-    Public Const APP_TITLE As String = "吉田式 Markdown Viewer"
 
-    Private Sub lvwShortcutView_SelectedIndexChanged(sender As Object, e As EventArgs)
+    Private Sub lvwShortcutView_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lvwShortcutView.SelectedIndexChanged
 
         If lvwShortcutView.SelectedItems.Count > 0 Then
 
@@ -174,7 +173,7 @@ Partial Public Class F010_Main
     End Function
 
     '  右クリックメニュー
-    Private Sub ContextMenuStrip1_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs)
+    Private Sub ContextMenuStrip1_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles ContextMenuStrip1.Opening
 
         ' Only Add stays visible when no shortcut is selected.
         Dim hasItems As Boolean = lvwShortcutView.SelectedItems.Count > 0
@@ -185,42 +184,39 @@ Partial Public Class F010_Main
 
     End Sub
 
-    Private Sub ShortcutOpenToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub ShortcutOpenToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ShortcutOpenToolStripMenuItem.Click
         tsbShortcutOpen.PerformClick()
     End Sub
 
-    Private Sub ShortcutAddToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub ShortcutAddToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ShortcutAddToolStripMenuItem.Click
         tsbShortcutAdd.PerformClick()
     End Sub
 
-    Private Sub ShortcutEditToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub ShortcutEditToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ShortcutEditToolStripMenuItem.Click
         tsbShortcutEdit.PerformClick()
     End Sub
 
-    Private Sub ShortcutDeleteToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub ShortcutDeleteToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ShortcutDeleteToolStripMenuItem.Click
         tsbShortcutDelete.PerformClick()
     End Sub
 
-    Private Sub OpenExplorerToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub OpenExplorerToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles OpenExplorerToolStripMenuItem.Click
+        'lvwShortcutView 選択項目がある場合
+        If lvwShortcutView.SelectedItems.Count > 0 Then
+            Dim selectedItem As ListViewItem = lvwShortcutView.SelectedItems(0)
+            Dim selectedData As New ShortcutItem(selectedItem.SubItems(0).Text, selectedItem.SubItems(1).Text, selectedItem.SubItems(2).Text)
+            ' フォルダ内容または選択されたファイルを開く
+            Dim type As String = selectedItem.SubItems(1).Text
+            Dim path As String = selectedItem.SubItems(2).Text
 
-        Dim item As ShortcutItem
-        Dim lvItem As ListViewItem
-
-        lvItem = lvwShortcutView.SelectedItems(0)
-        item = New ShortcutItem(lvItem.SubItems(0).Text, lvItem.SubItems(1).Text, lvItem.SubItems(2).Text)
-
-        Dim listItemType As String = lvItem.SubItems(1).Text
-        Dim listItemPath As String = lvItem.SubItems(2).Text
-
-        ' A "file" entry is highlighted in its parent folder. Any other type opens the folder
-        ' itself. Nothing happens if the path no longer exists.
-        If listItemType = "file" Then
-            If IO.File.Exists(listItemPath) Then  ' ファイルが存在する場合
-                System.Diagnostics.Process.Start("explorer.exe", $"/select,""{listItemPath}""")
-            End If
-        Else
-            If IO.Directory.Exists(listItemPath) Then  ' フォルダが存在する場合
-                System.Diagnostics.Process.Start("explorer.exe", $"""{listItemPath}""")
+            If type = "file" Then
+                If System.IO.File.Exists(path) Then
+                    ' /select opens the containing folder with the file highlighted. The path is
+                    ' quoted so spaces survive, and a path that no longer exists does nothing.
+                    System.Diagnostics.Process.Start("explorer.exe", $"/select,""{path}""")
+                End If
+            ElseIf System.IO.Directory.Exists(path) Then
+                System.Diagnostics.Process.Start("explorer.exe", $"""{path}""")
             End If
         End If
 
@@ -250,7 +246,7 @@ Partial Public Class F010_Main
         Return ret
     End Function
 
-    Private Sub ContextMenuStrip2_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs)
+    Private Sub ContextMenuStrip2_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles ContextMenuStrip2.Opening
 
         ' An empty editor or a full selection disables Select All, since 0 equals 0 in the empty
         ' case.
@@ -275,38 +271,38 @@ Partial Public Class F010_Main
 
     End Sub
 
-    Private Sub CopyToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub CopyToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CopyToolStripMenuItem.Click
         ' Clipboard.SetText throws on an empty string, so an empty selection is skipped.
         If txtEditor.SelectionLength > 0 Then Clipboard.SetText(txtEditor.SelectedText)
     End Sub
 
-    Private Sub CutToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub CutToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CutToolStripMenuItem.Click
         '  編集をundo に登録した後、選択範囲を削除する
         txtEditor.CutSelection()
     End Sub
 
-    Private Sub PasteToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub PasteToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles PasteToolStripMenuItem.Click
         txtEditor.PerformPaste(False)
     End Sub
 
-    Private Sub DeleteToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub DeleteToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles DeleteToolStripMenuItem.Click
         '  編集をundo に登録した後、選択範囲を削除する
         txtEditor.DeleteSelection()
     End Sub
 
-    Private Sub UndoToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub UndoToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles UndoToolStripMenuItem.Click
         txtEditor.UndoCustom()
 
         UpdateUndoRedoButtons()
     End Sub
 
-    Private Sub RedoToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub RedoToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles RedoToolStripMenuItem.Click
         txtEditor.RedoCustom()
 
         UpdateUndoRedoButtons()
     End Sub
 
-    Private Sub SelectAllToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub SelectAllToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SelectAllToolStripMenuItem.Click
         txtEditor.SelectAll()
         txtEditor.Focus()
     End Sub
@@ -315,76 +311,71 @@ Partial Public Class F010_Main
         tsbUndo.Enabled = txtEditor.CanUndoCustom
         tsbRedo.Enabled = txtEditor.CanRedoCustom
     End Sub
-    Private Sub tsbUndo_Click(sender As Object, e As EventArgs)
+    Private Sub tsbUndo_Click(sender As Object, e As EventArgs) Handles tsbUndo.Click
         txtEditor.UndoCustom()
         UpdateUndoRedoButtons()
     End Sub
 
-    Private Sub tsbRedo_Click(sender As Object, e As EventArgs)
+    Private Sub tsbRedo_Click(sender As Object, e As EventArgs) Handles tsbRedo.Click
         txtEditor.RedoCustom()
         UpdateUndoRedoButtons()
     End Sub
 
-    Private Sub tsbSearch_Click(sender As Object, e As EventArgs)
+    Private Sub tsbSearch_Click(sender As Object, e As EventArgs) Handles tsbSearch.Click
         OpenF040Form(0)
     End Sub
 
-    Private Sub tsbReplace_Click(sender As Object, e As EventArgs)
+    Private Sub tsbReplace_Click(sender As Object, e As EventArgs) Handles tsbReplace.Click
         OpenF040Form(1)
     End Sub
 
     Private Sub OpenF040Form(iSelectedTag As Integer)
-
-        ' すでに開いているフォームの位置を保存して閉じる
-        Dim prevLocation As Point = Point.Empty
-        ' Only one search dialog is kept. An open one is closed here and its position is reused
-        ' for the new one.
-        For Each tmpForm As Form In Application.OpenForms
-            If TypeOf tmpForm Is F040_Search Then
-                prevLocation = tmpForm.Location
-                tmpForm.Close()
+        ' Only one search form is kept. An open one is closed and its position is reused. A form
+        ' that sat exactly at (0,0) equals Point.Empty and is centered again.
+        Dim p As Point = Point.Empty
+        For Each frm As Form In Application.OpenForms
+            If TypeOf frm Is F040_Search Then
+                p = frm.Location
+                frm.Close()
                 Exit For
             End If
         Next
-
-        Dim childDlg As New F040_Search(Me)
-
-        With childDlg
+        Dim searchForm As New F040_Search(Me)
+        With searchForm
             .Owner = Me
             .tabSearch.SelectedIndex = iSelectedTag
-
             .ShowInTaskbar = False
-            ' Point.Empty means no dialog was open, so the new one is centered. A dialog sitting
-            ' exactly at (0,0) would also be centered.
-            If prevLocation = Point.Empty Then
+            If p = Point.Empty Then
                 .StartPosition = FormStartPosition.CenterParent
             Else
                 .StartPosition = FormStartPosition.Manual
-                .Location = prevLocation
+                .Location = p
             End If
 
-            '  エディタの選択文字列
-            Dim selText As String = ""
-            Dim editor As PasteAwareTextBox = txtEditor
-            If editor.SelectionLength > 0 Then
-                Dim selFullText As String = editor.SelectedText
-                ' Leading and trailing line breaks are dropped so that a whole-line selection
-                ' yields just the word.
-                selText = selFullText.TrimStart(ControlChars.Cr, Convert.ToChar(10)).TrimEnd(ControlChars.Cr, Convert.ToChar(10)) '  前後の改行文字を削除
+            ' エディタで選択された文字列を取得
+            Dim selectedWord As String = ""
+            If txtEditor.SelectionLength > 0 Then
+                ' A selection is used as the search term only after leading and trailing CR/LF are
+                ' trimmed. An empty result falls back to the previous SearchWord.
+                selectedWord = txtEditor.SelectedText.TrimStart(Chr(13), Chr(10)).TrimEnd(Chr(13), Chr(10))
+            End If
+            If selectedWord = "" Then
+                selectedWord = SearchWord
             End If
 
-            '  エディタの選択文字列が無ければ SearchWord を使用
-            If selText = "" Then selText = SearchWord
-            .txtSearch1.Text = selText
-            '  Replace1
+            ' 検索欄にセット
+            .txtSearch1.Text = selectedWord
             .txtSearch2.Text = ReplaceWord
-            '  Options
-            SearchOptions = IniFileUtil.GetIniData(IniFileUtil.GetIniPath(), "Search", "Options1", "0")
-            .chkOption1.Checked = (SearchOptions And 1) <> 0
-            .chkOption2.Checked = (SearchOptions And 2) <> 0
-            If editor.SelectedText.Length > 0 Then
-                ' The in-selection option is pre-checked only when the selection spans more than
-                ' two line breaks.
+            Dim tmpIniPath As String = IniFileUtil.GetIniPath()
+            ' Options are reloaded from the ini on every open, and FindNextMatch reads
+            ' SearchOptions.
+            SearchOptions = IniFileUtil.getIniData(tmpIniPath, "Search", "Options1", "0")
+            .chkOption1.Checked = ((SearchOptions And 1) <> 0)      ' ビット1（0x00000001）が立っているときTrue
+            .chkOption2.Checked = ((SearchOptions And 2) <> 0)      ' ビット2（0x00000002）が立っているときTrue
+            'textEditorの選択範囲に改行が複数含まれている場合、Option3をチェックする
+            If txtEditor.SelectedText.Length > 0 Then
+                ' Option3 is checked only when CountNewLinesInSelection returns more than 2, and
+                ' it stays disabled without a selection.
                 If Common1.CountNewLinesInSelection(txtEditor) > 2 Then
                     .chkOption3.Checked = True
                 Else
@@ -394,15 +385,22 @@ Partial Public Class F010_Main
                 .chkOption3.Checked = False
                 .chkOption3.Enabled = False
             End If
-            .chkOption30.Checked = (SearchOptions And 1073741824) <> 0
-            ' This runs last, so it decides the enabled state of option 3 whatever was set above.
-            .chkOption3.Enabled = (editor.SelectionLength > 0)
+            ' 1073741824 is 0x40000000, bit 30.
+            .chkOption30.Checked = ((SearchOptions And 1073741824) <> 0)
+
+            searchForm.chkOption3.Enabled = (txtEditor.SelectionLength > 0)
             .Show()
-
-            AddHandler childDlg.FormClosed, AddressOf Search_FormClosed
-
+            ' Closing the search form re-enables these controls whatever their earlier state was.
+            AddHandler searchForm.FormClosed,
+               Sub(ss, ee)
+                   tsbSearch.Enabled = True
+                   tsbReplace.Enabled = True
+                   tsbMoveUp.Enabled = True
+                   TreeView1.Enabled = True
+                   MenuStrip1.Enabled = True
+                   lvwShortcutView.Enabled = True
+               End Sub
         End With
-
     End Sub
 
 
@@ -743,7 +741,7 @@ Partial Public Class F010_Main
         AppMessageBox.Show(msg & Convert.ToChar(10) & ex.Message, APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Sub
 
-    Private Sub txtEditor_MouseWheel(sender As Object, e As MouseEventArgs)
+    Private Sub txtEditor_MouseWheel(sender As Object, e As MouseEventArgs) Handles txtEditor.MouseWheel
 
         ' Zoom reacts only to Ctrl on its own. With Shift or Alt also held, the wheel scrolls
         ' normally.

@@ -7,8 +7,6 @@ Namespace BRALATO
 Partial Public Class F010_Main
     Inherits Form
 
-    ''' <summary>アプリケーションのタイトル。</summary>
-    Public Const APP_TITLE As String = "鈴木式 Markdown Viewer"
 
     ' MDファイルのカレントディレクトリ
 
@@ -259,7 +257,7 @@ Partial Public Class F010_Main
     End Function
 
     ''' <summary>ツリーView_ノード選択時の処理です。</summary>
-    Private Sub TreeView1_AfterSelect(sender As Object, e As TreeViewEventArgs)
+    Private Sub TreeView1_AfterSelect(sender As Object, e As TreeViewEventArgs) Handles TreeView1.AfterSelect
         ' Set while a right-click moves the selection, so opening the context menu does not load
         ' the clicked file.
         If isContextMenuSelection Then
@@ -291,7 +289,7 @@ Partial Public Class F010_Main
     End Sub
 
     ''' <summary>ツリービュー_マウス右クリック時</summary>
-    Private Sub TreeView1_MouseDown(sender As Object, e As MouseEventArgs)
+    Private Sub TreeView1_MouseDown(sender As Object, e As MouseEventArgs) Handles TreeView1.MouseDown
         If e.Button <> MouseButtons.Right Then Return
 
         Dim node = TreeView1.GetNodeAt(e.Location)

@@ -6,7 +6,6 @@ Imports System.Runtime.InteropServices
 Imports System.Text.Json
 Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Web.WebView2.WinForms
-Imports BRALATO.Md2Html
 
 Namespace BRALATO
 Partial Public Class F010_Main
@@ -89,6 +88,10 @@ Partial Public Class F010_Main
             WebView21.CoreWebView2.PostWebMessageAsString(BodyHtml)
         End If
 
+    End Sub
+
+    Private Sub PrintToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles PrintToolStripMenuItem.Click
+        PrintCurrentDocument()
     End Sub
 
     ' プレビュー表示を印刷する

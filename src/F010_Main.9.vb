@@ -6,8 +6,6 @@ Imports System.Windows.Forms
 Imports Microsoft.VisualBasic.FileIO
 Imports Microsoft.Web.WebView2.Core
 Imports BRALATO.Common1
-Imports BRALATO.FormEnums
-Imports BRALATO.MainMarkdown
 
 Namespace BRALATO
 Partial Public Class F010_Main
@@ -69,7 +67,7 @@ Partial Public Class F010_Main
 
             '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
             ' JS→VB のメッセージ受信を登録
-            AddHandler WebView21.CoreWebView2.WebMessageReceived, AddressOf WebView21_WebMessageReceived
+            AddHandler WebView21.CoreWebView2.WebMessageReceived, AddressOf OnWebMessageReceived
             '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         End If
 
@@ -145,70 +143,6 @@ Partial Public Class F010_Main
 
 #End Region
 
-#Region "画像の保存とコピー"
-
-    ''' <summary>
-    ''' 画像をコピー
-    ''' </summary>
-    Private Async Sub CopyImageFromWebView(imageSrc As String)
-
-        Try
-            ' imageSrc goes through JsonSerializer.Serialize so it lands as a quoted JS string
-            ' literal, and quotes or backslashes in a path cannot break the script. The image is
-            ' redrawn to a canvas and sent back as a PNG data URL in an 'imageBase64' message, so
-            ' the result arrives through WebMessageReceived, not from this call.
-            Dim js As String = $"
-(async () => {{
-  const res = await fetch({JsonSerializer.Serialize(imageSrc)});
-  const blob = await res.blob();
-  const bitmap = await createImageBitmap(blob);
-  const canvas = document.createElement('canvas');
-  canvas.width = bitmap.width;
-  canvas.height = bitmap.height;
-  const ctx = canvas.getContext('2d');
-  ctx.drawImage(bitmap, 0, 0);
-  const dataUrl = canvas.toDataURL('image/png');
-  window.chrome.webview.postMessage(JSON.stringify({{
-    type: 'imageBase64',
-    data: dataUrl
-  }}));
-}})();"
-
-            ' ExecuteScriptAsync does not wait for the async function's promise, so a failed fetch
-            ' or decode inside it never reaches this Catch.
-            Await WebView21.CoreWebView2.ExecuteScriptAsync(js)
-
-        Catch ex As Exception
-
-            AppMessageBox.Show(
-                "画像のコピーに失敗しました: " & ex.Message,
-                APP_TITLE,
-                MessageBoxButtons.OK,
-                MessageBoxIcon.Warning)
-
-        End Try
-
-    End Sub
-
-#End Region
-
-#Region "Win32"
-
-    ''' <summary>
-    ''' Sequential layout keeps the Win32 FLASHWINFO field order. cbSize must hold the structure's
-    ''' own size.
-    ''' </summary>
-    <StructLayout(LayoutKind.Sequential)>
-    Private Structure FLASHWINFO
-        Public cbSize As UInteger
-        Public hwnd As IntPtr
-        Public dwFlags As UInteger
-        Public uCount As UInteger
-        Public dwTimeout As UInteger
-    End Structure
-
-#End Region
-
 #Region "最新バージョン お知らせ"
 
     ''' <summary>
@@ -253,51 +187,6 @@ Partial Public Class F010_Main
         Catch ex As Exception
             ShowError("バージョンチェック中にエラーが発生しました。", ex)
         End Try
-
-    End Function
-
-    ''' <summary>
-    ''' Vectorのページから最新バージョンを確認
-    ''' </summary>
-    Private Async Function CheckVectorUpdateAsync() As Task(Of Boolean)
-
-        Dim url As String = "https://www.vector.co.jp/soft/dl/winnt/writing/se527839.html"
-
-        Dim html As String = Await UpdateHelper.GetVectorHtmlAsync(url)
-        Dim info = UpdateHelper.ParseVersionAndDate(html)
-
-        If String.IsNullOrWhiteSpace(info.Item1) Then
-            AppMessageBox.Show("バージョン情報をHTMLから取得できませんでした。", APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Return False
-        End If
-
-        Dim latestVersion As Version = Nothing
-        If Not Version.TryParse(info.Item1, latestVersion) Then
-            AppMessageBox.Show("バージョン文字列の解析に失敗しました。", APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-            Return False
-        End If
-
-        ' 最新版を使用中
-        If latestVersion <= My.Application.Info.Version Then
-            Return True
-        End If
-
-        FlashTaskbar()
-
-        If AppMessageBox.Show($"新しいバージョン({info.Item1})が公開されているようです。" & Environment.NewLine & "Vectorのサイトを開きますか？",
-                              APP_TITLE,
-                              MessageBoxButtons.YesNo,
-                              MessageBoxIcon.Information) = DialogResult.Yes Then
-            Try
-                ' UseShellExecute must be True to open a URL in .NET 8, where it defaults to
-                ' False.
-                Process.Start(New ProcessStartInfo(url) With {.UseShellExecute = True})
-            Catch ex As Exception
-                ShowError("リンクを開けませんでした。", ex)
-            End Try
-        End If
-
-        Return True
 
     End Function
 

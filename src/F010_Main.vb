@@ -10,7 +10,6 @@ Imports System.Windows.Forms.VisualStyles.VisualStyleElement
 Imports Markdig
 Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Win32
-Imports BRALATO.Markdownify
 
 Namespace BRALATO
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
@@ -136,7 +135,7 @@ Partial Public Class F010_Main
     ''' A Public Const is compiled into every caller, so other assemblies see a changed title only
     ''' after they are rebuilt.
     ''' </summary>
-    Public Const APP_TITLE As String = "佐藤式 Markdown Viewer"
+    Public Const APP_TITLE As String = "山本式 Markdown Viewer"
     Private _settingsTabIndex As Integer = 0
 
     '設定オブジェクトの型安全な参照
@@ -176,7 +175,7 @@ Partial Public Class F010_Main
     ''' For example, 144 DPI gives 144 / 96 = 1.5 and 120 DPI gives 1.25. A later DPI change does
     ''' not update it through this line.
     ''' </summary>
-    Private scaleFactor As Single = Me.DeviceDpi / 96.0F
+    Private scaleFactor As Single = Graphics.FromHwnd(IntPtr.Zero).DpiX / 96.0F
 
     ''' <summary>
     ''' Each index selects an icon resource inside the named system DLL, so the picture shown

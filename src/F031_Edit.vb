@@ -12,7 +12,7 @@ Public Class F031_Edit
     Public path As String = ""
     Public type As String = "folder"
     Public AddFlg As Boolean = True
-    Public scaleFactor As Single = Me.DeviceDpi / 96.0F
+    Public scaleFactor As Single = Graphics.FromHwnd(IntPtr.Zero).DpiX / 96.0F
 
     Private currentTheme As AppThemeUtil.AppTheme = AppThemeUtil.AppTheme.System      ' 起動時に適用されたテーマ
 
@@ -143,8 +143,7 @@ Public Class F031_Edit
 
             Using dlg As New FolderBrowserDialog With {
             .Description = "フォルダーを選択",
-            .UseDescriptionForTitle = True,
-            .InitialDirectory = OpenPath
+            .SelectedPath = OpenPath
         }
                 If dlg.ShowDialog() = DialogResult.OK Then
                     SelectedPath = dlg.SelectedPath

@@ -289,18 +289,18 @@ Public Class F040_Search
 
         ' 大文字と小文字を区別
         If chkOption1.Checked Then
-            options = options Or TextEdit.SearchType.MatchCase
+            options = options Or SearchOptionsFlags.OPT_MatchCase
 
         End If
 
         ' 正規表現
         If chkOption2.Checked Then
-            options = options Or TextEdit.SearchType.UseRegex
+            options = options Or SearchOptionsFlags.OPT_UseRegex
         End If
 
         ' 選択範囲 (「全て置換」でチェックがついている場合のみ反映)
         If restrictToSelectionOnly AndAlso chkOption3.Checked Then
-            options = options Or TextEdit.SearchType.WithinSelection
+            options = options Or SearchOptionsFlags.OPT_RestrictToSelection
         End If
 
         Return options

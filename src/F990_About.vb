@@ -26,7 +26,7 @@ Public Class F990_About
         currentTheme = AppThemeUtil.GetAppTheme()
         ApplyTheme()
 
-        Me.Icon = System.Drawing.Icon.ExtractAssociatedIcon(Process.GetCurrentProcess().MainModule.FileName)
+        Me.Icon = System.Drawing.Icon.ExtractAssociatedIcon(Application.ExecutablePath)
         Me.Text = $"About"
         Me.FormBorderStyle = FormBorderStyle.FixedToolWindow ' あるいは FixedSingle
         Me.MaximizeBox = False

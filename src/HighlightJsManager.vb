@@ -271,8 +271,8 @@ Public Module HighlightJsManager
                         Directory.CreateDirectory(directoryPath)
                     End If
 
-                    Await File.WriteAllBytesAsync(
-                    destination, bytes)
+                    Await Task.Run(Sub() File.WriteAllBytes(
+                    destination, bytes))
                 End Using
             End Using
 

@@ -18,7 +18,10 @@ Friend Module ImageToolkit
         ' Bitmap rejects a zero or negative width or height with ArgumentException.
         Dim resizedImage As New Bitmap(targetSize.Width, targetSize.Height)
 
-        resizedImage.SetResolution(originalImage.HorizontalResolution, originalImage.VerticalResolution)
+        ' Mono's GDI+ gives new bitmaps a resolution of 0, which SetResolution refuses.
+        If originalImage.HorizontalResolution > 0 Then
+            resizedImage.SetResolution(originalImage.HorizontalResolution, originalImage.VerticalResolution)
+        End If
 
         Using g As Graphics = Graphics.FromImage(resizedImage)
             g.CompositingQuality = CompositingQuality.HighQuality

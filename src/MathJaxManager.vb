@@ -286,9 +286,7 @@ Public Module MathJaxManager
 
                     response.EnsureSuccessStatusCode()
 
-                    Return Await response.Content.ReadAsStringAsync(
-                        cancellationToken
-                    ).ConfigureAwait(False)
+                    Return Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
 
                 End Using
 
@@ -346,9 +344,7 @@ Public Module MathJaxManager
                     response.EnsureSuccessStatusCode()
 
                     Using sourceStream As Stream =
-                            Await response.Content.ReadAsStreamAsync(
-                                cancellationToken
-                            ).ConfigureAwait(False)
+                            Await response.Content.ReadAsStreamAsync().ConfigureAwait(False)
 
                         Using destinationStream As New FileStream(
                             destination,
@@ -436,8 +432,8 @@ Public Module MathJaxManager
                 FileOptions.SequentialScan Or FileOptions.Asynchronous
             )
 
-                actualHash = Await sha512.ComputeHashAsync(
-                    archiveStream,
+                actualHash = Await Task.Run(
+                    Function() sha512.ComputeHash(archiveStream),
                     cancellationToken
                 ).ConfigureAwait(False)
 
@@ -447,7 +443,7 @@ Public Module MathJaxManager
 
         ' FixedTimeEquals also returns False when the lengths differ, so a truncated hash fails
         ' here.
-        If Not CryptographicOperations.FixedTimeEquals(
+        If Not FixedTimeEquals(
             expectedHash,
             actualHash
             ) Then
@@ -600,6 +596,17 @@ Public Module MathJaxManager
 
         Return client
 
+    End Function
+
+    ' Compares every byte, whatever differs first, so the time taken does not tell where the
+    ' hashes part (CryptographicOperations.FixedTimeEquals is not in .NET Framework 4.8).
+    Private Function FixedTimeEquals(left As Byte(), right As Byte()) As Boolean
+        If left.Length <> right.Length Then Return False
+        Dim diff As Integer = 0
+        For i As Integer = 0 To left.Length - 1
+            diff = diff Or (left(i) Xor right(i))
+        Next
+        Return diff = 0
     End Function
 
 End Module

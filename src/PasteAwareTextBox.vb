@@ -463,7 +463,13 @@ Public Class PasteAwareTextBox
 
         ' The scroll position is read before Text is replaced, so the view can be put back where
         ' it was instead of where the text reset leaves it.
-        Dim v As Integer = GetScrollPos(Me.Handle, SB_VERT)
+        ' Where user32 is missing (Mono on Linux) the position stays 0 and only the scroll
+        ' restore is lost.
+        Dim v As Integer = 0
+        Try
+            v = GetScrollPos(Me.Handle, SB_VERT)
+        Catch ex As Exception
+        End Try
 
         ' Use Text property instead of SendMessage(Me.Handle, &HC, 0, 0) helps clear undo stack
         Me.Text = before.Text
@@ -522,7 +528,13 @@ Public Class PasteAwareTextBox
             Return
         End If
 
-        Dim v As Integer = GetScrollPos(Me.Handle, SB_VERT)
+        ' Where user32 is missing (Mono on Linux) the position stays 0 and only the scroll
+        ' restore is lost.
+        Dim v As Integer = 0
+        Try
+            v = GetScrollPos(Me.Handle, SB_VERT)
+        Catch ex As Exception
+        End Try
 
         Me.Text = after.Text
         Me.SelectionStart = Math.Min(after.SelectionStart, Me.TextLength)

@@ -235,7 +235,7 @@ Module TextEncodingUtils
     Public Function DetectNewLineType(filePath As String, encoding As System.Text.Encoding) As String
         Const BUFFER_SIZE As Integer = 4096
         Dim newLineCounts As New System.Collections.Generic.Dictionary(Of String, Integer) From {
-            {System.Environment.NewLine, 0},
+            {vbCrLf, 0},
             {CStr(System.Convert.ToChar(10)), 0},                         'LF
             {CStr(System.Convert.ToChar(13)), 0}                          'CR
         }
@@ -249,22 +249,22 @@ Module TextEncodingUtils
                 Dim chunk As String = New String(buffer, 0, bytesRead)
 
                 ' CRLF also counts toward LF and CR. "a\r\nb\r\n" scores 2/2/2, and the tie goes
-                ' to the first-inserted key, NewLine. "a\nb\n" scores 0/2/0 and gives LF.
-                newLineCounts(System.Environment.NewLine) = chunk.Split(New String() {System.Environment.NewLine}, System.StringSplitOptions.None).Length - 1
+                ' to the first-inserted key, CRLF. "a\nb\n" scores 0/2/0 and gives LF.
+                newLineCounts(vbCrLf) = chunk.Split(New String() {vbCrLf}, System.StringSplitOptions.None).Length - 1
                 newLineCounts(CStr(System.Convert.ToChar(10))) = chunk.Split(New String() {CStr(System.Convert.ToChar(10))}, System.StringSplitOptions.None).Length - 1
                 newLineCounts(CStr(System.Convert.ToChar(13))) = chunk.Split(New String() {CStr(System.Convert.ToChar(13))}, System.StringSplitOptions.None).Length - 1
             End Using
         End Using
 
         ' OrderByDescending is stable, so on equal counts insertion order decides. An empty chunk
-        ' returns NewLine.
+        ' returns CRLF.
         Dim newLine As String = newLineCounts.OrderByDescending(Function(kv) kv.Value).First().Key
         Return newLine
     End Function
 
     Public Function GetNewLineName(newline As String) As String
         Select Case newline
-            Case System.Environment.NewLine
+            Case vbCrLf
                 Return "CRLF(Windows)"
             ' The Char is compared as a one-character string, matching the keys returned by
             ' DetectNewLineType.

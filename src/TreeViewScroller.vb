@@ -19,7 +19,11 @@ Public Class TreeViewScroller
     Public Shared Sub ScrollTreeViewLeft(tv As TreeView)
         ' Passing SB_LEFT in wParam scrolls to the far left. Reading Handle creates the window
         ' handle if it does not exist yet.
-        SendMessage(tv.Handle, WM_HSCROLL, SB_LEFT, 0)
+        Try
+            SendMessage(tv.Handle, WM_HSCROLL, SB_LEFT, 0)
+        Catch ex As Exception
+            ' user32 が無い環境（Mono）ではスクロールしない
+        End Try
     End Sub
 
 
