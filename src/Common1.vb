@@ -22,7 +22,7 @@ Module Common1
     ''' below.
     ''' </summary>
     Public Function getReadmePath() As String
-        Return System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetEntryAssembly.Location), "readme.pdf")
+        Return System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Application.ExecutablePath), "readme.pdf")
     End Function
 
     ' 指定されたパス（ファイル・ディレクトリ）を優先してダイアログを開く

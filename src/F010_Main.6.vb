@@ -460,7 +460,7 @@ Partial Public Class F010_Main
             Return faviconDataUrlCache
         End If
         Try
-            Using icon = System.Drawing.Icon.ExtractAssociatedIcon(System.Reflection.Assembly.GetEntryAssembly().Location)
+            Using icon = System.Drawing.Icon.ExtractAssociatedIcon(Application.ExecutablePath)
                 If icon Is Nothing Then
                     faviconDataUrlCache = ""
                     Return ""

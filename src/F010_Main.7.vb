@@ -32,7 +32,7 @@ Partial Public Class F010_Main
         ' The designer size becomes the minimum before the saved window position is restored, so a
         ' stored smaller size cannot shrink the form below the designed layout.
         Me.MinimumSize = Me.Size
-        Me.Icon = System.Drawing.Icon.ExtractAssociatedIcon(System.Reflection.Assembly.GetEntryAssembly().Location)
+        Me.Icon = System.Drawing.Icon.ExtractAssociatedIcon(Application.ExecutablePath)
         Me.AllowDrop = True
         Me.KeyPreview = True
         Me.AutoScaleMode = AutoScaleMode.Dpi

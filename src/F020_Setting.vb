@@ -36,7 +36,7 @@ Public Class F020_Setting
         MaximumSize = Size
 
         '画面共通設定
-        Me.Icon = Icon.ExtractAssociatedIcon(Reflection.Assembly.GetEntryAssembly.Location)
+        Me.Icon = Icon.ExtractAssociatedIcon(Application.ExecutablePath)
         Me.AcceptButton = btnOK
         Me.CancelButton = btnCancel
         Me.MaximizeBox = False

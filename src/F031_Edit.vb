@@ -83,7 +83,7 @@ Public Class F031_Edit
         MaximumSize = Size
 
         '画面共通設定
-        Me.Icon = Icon.ExtractAssociatedIcon(Reflection.Assembly.GetEntryAssembly.Location)
+        Me.Icon = Icon.ExtractAssociatedIcon(Application.ExecutablePath)
         Me.AcceptButton = btnAccept             'エンターキーを押すとOKボタンが実行
         Me.CancelButton = btnCancel             'ESCキーを押すとCANCELボタンが実行
         Me.MaximizeBox = False                  '最大化ボタンの無効
