@@ -107,7 +107,7 @@ Module Common1
     ''' <summary>
     ''' CRLF must be replaced first. If lone CR went first, each "\r\n" would become two LFs and
     ''' double every break. For example, "a\r\nb\rc\n" becomes "a\nb\nc\n", and then each \n becomes
-    ''' Environment.NewLine.
+    ''' "\r\n".
     ''' </summary>
     Public Function NormalizeToCrLf(iText As String) As String
         If iText Is Nothing Then Return Nothing
@@ -115,7 +115,7 @@ Module Common1
         ' いったんすべて \n に統一してから…
         Return iText.Replace(vbCrLf, vbLf) _
                     .Replace(vbCr, vbLf) _
-                    .Replace(vbLf, Environment.NewLine)
+                    .Replace(vbLf, vbCrLf)
     End Function
 
     ' 名前（大文字小文字を区別しない）で使えるエンコード一覧

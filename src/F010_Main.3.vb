@@ -56,7 +56,7 @@ Partial Public Class F010_Main
                         ' on the clipboard after the application exits.
                         If Not String.IsNullOrEmpty(selectedHtmlLocal) Then
                             Dim htmlFormat As String =
-                                BuildClipboardHtmlFormat(selectedHtmlLocal)
+                                ConvertToHtmlClipboardFormat(selectedHtmlLocal)
                             Dim dataObj As New DataObject()
                             dataObj.SetData(DataFormats.Html, htmlFormat)
                             dataObj.SetData(DataFormats.UnicodeText, selectedTextLocal)
@@ -178,12 +178,12 @@ Partial Public Class F010_Main
         Dim endFrag = fullDummy.IndexOf(endMarker)
         Dim endHtml = fullDummy.Length
 
-        ' Offsets are string indices, and each must fit in eight digits. Each field is zero-padded
-        ' to eight digits, so the header formatted with zeros has the same length as the final
-        ' one. All offsets can therefore be measured on the dummy. With a CRLF newline the header
-        ' is 87 characters plus 5 newlines, so StartHTML is 97. StartFragment is 97 + 12 for
-        ' "<html><body>" + 20 for the marker, which gives 129.
-        Return String.Format(header, startHtml, endHtml, startFrag, endFrag) & dummyFrag
+        ' Each field is zero-padded to eight digits, so the header formatted with zeros has the
+        ' same length as the final one, and all offsets can be measured on the dummy. Offsets count
+        ' UTF-8 bytes, the encoding the clipboard keeps HTML Format in; everything but the body is
+        ' ASCII, so the body's extra bytes are added to the offsets after it.
+        Dim extraBytes = System.Text.Encoding.UTF8.GetByteCount(htmlBody) - htmlBody.Length
+        Return String.Format(header, startHtml, endHtml + extraBytes, startFrag, endFrag + extraBytes) & dummyFrag
     End Function
 
     Private Function GetBaseCss() As String

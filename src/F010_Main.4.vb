@@ -501,11 +501,11 @@ Partial Public Class F010_Main
 
 #Region "逆スクロール防止 [ DragEnter EventHandler ]"
     Private Sub Form1_DragEnter(sender As Object, e As DragEventArgs) Handles Me.DragEnter
-        ' マウスカーソルの位置をクライアント座標に変換
-        Dim mousePos = PointToClient(New Point(e.X, e.Y))
+        ' マウスカーソルの位置を lvwShortcutView のクライアント座標に変換
+        Dim mousePos = lvwShortcutView.PointToClient(New Point(e.X, e.Y))
 
         ' lvwShortcutView の上にある場合は無効にする
-        If lvwShortcutView.Bounds.Contains(mousePos) Then
+        If lvwShortcutView.Visible AndAlso lvwShortcutView.ClientRectangle.Contains(mousePos) Then
             ' Drops over the shortcut list are refused at form level. That list handles drag and
             ' drop itself.
             e.Effect = DragDropEffects.None

@@ -769,8 +769,8 @@ Partial Public Class F010_Main
                                                      IniFileUtil.SetIniData(IniFileUtil.GetIniPath(), "Editor", "Font.Size", fontSize.ToString())
                                                  End Sub)
 
-        ' ホイールによるスクロール動作抑止
-        DirectCast(e, HandledMouseEventArgs).Handled = True
+        ' ホイールによるスクロール動作抑止 (Mono passes a plain MouseEventArgs, which has no Handled)
+        If TypeOf e Is HandledMouseEventArgs Then DirectCast(e, HandledMouseEventArgs).Handled = True
 
     End Sub
 

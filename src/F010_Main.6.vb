@@ -349,11 +349,7 @@ Partial Public Class F010_Main
 
     ''' <summary>ファイルをゴミ箱に移動します。</summary>
     Private Sub DeleteFileToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles DeleteFileToolStripMenuItem.Click
-        ' File deletion is refused when nothing is selected or the selection is a root node.
-        If TreeView1.SelectedNode Is Nothing OrElse TreeView1.SelectedNode.Parent Is Nothing Then
-            Return
-        End If
-
+        ' The path comes from the Tag: the menu's Closed handler has already reselected the previous node.
         Dim targetPath = TryCast(DeleteFileToolStripMenuItem.Tag, String)
         ' Re-checks existence, since the file may have gone while the menu was open.
         If String.IsNullOrWhiteSpace(targetPath) OrElse Not File.Exists(targetPath) Then

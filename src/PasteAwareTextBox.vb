@@ -199,13 +199,13 @@ Public Class PasteAwareTextBox
         MyBase.OnKeyDown(e)
 
 
-        ' This runs after MyBase.OnKeyDown. HandlePaste also forces skipMarkdown while Shift is
-        ' held, so this path always pastes the clipboard text unconverted.
-        If e.Control AndAlso e.Shift AndAlso e.KeyCode = Keys.V Then
-            ' Ctrl+Shift+V as paste and skip Markdown converter
+        ' This runs after MyBase.OnKeyDown. Mono's TextBox pastes Ctrl+V itself without WM_PASTE,
+        ' so Ctrl+V is handled here; with Shift (Ctrl+Shift+V) the text is pasted unconverted.
+        If e.Control AndAlso e.KeyCode = Keys.V Then
             lastEditTime = DateTime.MinValue ' restart grouping, paste is undo/redo stepping
-            HandlePaste(True)
+            HandlePaste(e.Shift)
             e.Handled = True
+            e.SuppressKeyPress = True
         End If
 
     End Sub
@@ -562,7 +562,7 @@ Public Class PasteAwareTextBox
     ''' </summary>
     Private Function NormalizeNewLine(input As String) As String
         Return input _
-            .Replace(Environment.NewLine, Convert.ToChar(10)) _
+            .Replace(vbCrLf, Convert.ToChar(10)) _
             .Replace(Convert.ToChar(13), Convert.ToChar(10)) _
             .Replace(Convert.ToChar(10), Environment.NewLine)
     End Function
@@ -865,6 +865,8 @@ Public Class PasteAwareTextBox
 
         ' Choose line index
         Dim selectionLine As Integer = Me.GetLineFromCharIndex(startIdx)
+        ' Mono's TextBox counts this line number from 1, while GetFirstCharIndexFromLine counts from 0.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then selectionLine -= 1
         Dim lineStartIdx As Integer = Me.GetFirstCharIndexFromLine(selectionLine)
 
         If selectionLine < 0 Then

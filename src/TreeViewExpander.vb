@@ -24,6 +24,8 @@ Module TreeViewExpander
     ''' <param name="iRootDir">対象ディレクトリパス</param>
     ''' <returns>成否</returns>
     Public Function InitTreeViewWithWatcher(iTreeView As TreeView, iRootDir As String) As Boolean
+        ' Under Mono a folder kept with a trailing "\" would give child paths like "/a\/b.md".
+        If Path.DirectorySeparatorChar = "/"c Then iRootDir = iRootDir.TrimEnd("\"c)
         targetTree = iTreeView
         ' Watcher events are posted to this context. It must be called on the UI thread, otherwise
         ' Current is Nothing and later Posts fail.
@@ -60,6 +62,8 @@ Module TreeViewExpander
     ''' <param name="iTreeView">対象のツリービュー</param>
     ''' <param name="iRootDir">表示するディレクトリのパス</param>
     Public Function LoadTreeView(iTreeView As TreeView, iRootDir As String) As Boolean
+        ' Under Mono a folder kept with a trailing "\" would give child paths like "/a\/b.md".
+        If Path.DirectorySeparatorChar = "/"c Then iRootDir = iRootDir.TrimEnd("\"c)
         If Not IO.Directory.Exists(iRootDir) Then
             AppMessageBox.Show("パスが無効です。" & Chr(10) & iRootDir, My.Application.Info.AssemblyName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning)
             Return False

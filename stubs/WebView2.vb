@@ -1,6 +1,7 @@
 ' A stand-in for the WebView2 control (Microsoft.Web.WebView2), because that renderer needs Edge on Windows and is not available here.
 ' It renders nothing and runs no script: it keeps the last document and the last posted message and shows their text in the pane.
 Imports System
+Imports System.Collections.Generic
 Imports System.ComponentModel
 Imports System.Drawing
 Imports System.Net
@@ -129,13 +130,19 @@ Namespace Microsoft.Web.WebView2.Core
         ' The last HTML given to NavigateToString, and the last string posted to the page.
         Public ReadOnly Property DocumentHtml As String
         Public ReadOnly Property LastPostedMessage As String
+        ' What tests read: the folder mapped to each host name, the last script run, and how often the print dialog and the developer tools were asked for.
+        Public ReadOnly Property FolderMappings As New Dictionary(Of String, String)
+        Public ReadOnly Property LastScript As String
+        Public ReadOnly Property PrintUICount As Integer
+        Public ReadOnly Property DevToolsCount As Integer
 
         Public Event NavigationStarting As EventHandler(Of CoreWebView2NavigationStartingEventArgs)
         Public Event NewWindowRequested As EventHandler(Of CoreWebView2NewWindowRequestedEventArgs)
         Public Event WebMessageReceived As EventHandler(Of CoreWebView2WebMessageReceivedEventArgs)
 
-        ' No page serves files here, so a mapping has nothing to do.
+        ' No page serves files here, so a mapping is only kept.
         Public Sub SetVirtualHostNameToFolderMapping(hostName As String, folderPath As String, accessKind As CoreWebView2HostResourceAccessKind)
+            FolderMappings(hostName) = folderPath
         End Sub
 
         Public Sub NavigateToString(htmlContent As String)
@@ -151,13 +158,16 @@ Namespace Microsoft.Web.WebView2.Core
 
         ' No script runs: the answer is the JSON of undefined, "null".
         Public Function ExecuteScriptAsync(javaScript As String) As Task(Of String)
+            _LastScript = javaScript
             Return Task.FromResult("null")
         End Function
 
         Public Sub ShowPrintUI(printDialogKind As CoreWebView2PrintDialogKind)
+            _PrintUICount += 1
         End Sub
 
         Public Sub OpenDevToolsWindow()
+            _DevToolsCount += 1
         End Sub
 
         ' What the page would do: tests call these to raise the events, then read the returned args.

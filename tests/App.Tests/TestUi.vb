@@ -65,11 +65,28 @@ Public Module TestUi
     End Function
 
     ''' <summary>
+    ''' Gives the program what its start would otherwise fetch: a MathJax installation (the
+    ''' version marker and the files MathJaxManager checks) and today's highlight.js check date.
+    ''' </summary>
+    Private Sub PrepareOffline()
+        IniFileUtil.SetIniData(Ini(), "HighlightJs", "LastCheck", Date.Now.ToString("yyyy-MM-dd"))
+        Dim root = MathJaxManager.GetRootPath()
+        If MathJaxManager.IsReady() Then Return
+        For Each name In {"tex-mml-chtml.js", "MathJax_Zero.woff", "MathJax_Main-Regular.woff", "MathJax_Math-Italic.woff", "MathJax_Size2-Regular.woff", "MathJax_Size4-Regular.woff"}
+            Dim target = If(name.EndsWith(".js"), Path.Combine(root, name), Path.Combine(root, "output", "chtml", "fonts", "woff-v2", name))
+            Directory.CreateDirectory(Path.GetDirectoryName(target))
+            File.WriteAllText(target, "//")
+        Next
+        File.WriteAllText(Path.Combine(root, ".bralato-mathjax-version"), "3.2.2")
+    End Sub
+
+    ''' <summary>
     ''' Creates and shows the main window and waits until Form1_Load has run to its end. The
     ''' update check is switched off so that no network error box stops the start.
     ''' </summary>
     Public Function OpenMain() As F010_Main
         IniFileUtil.SetIniData(Ini(), "VersionCheck", "AutoCheck", "0")
+        PrepareOffline()
         ' The test process has arguments of its own, so the program takes them for dropped files
         ' and leaves the tree root empty, which it reports with a message box.
         Dim invalidRoot = AnswerNextDialog(DialogResult.OK, once:=False)
