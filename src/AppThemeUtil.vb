@@ -90,7 +90,7 @@ Public Module AppThemeUtil
         ElseIf TypeOf control Is TabPage Then
             CType(control, TabPage).UseVisualStyleBackColor = Not isDark
         ElseIf TypeOf control Is LinkLabel Then
-            CType(control, LinkLabel).LinkColor = If(isDark, Color.LightSkyBlue, Color.Empty)
+            CType(control, LinkLabel).LinkColor = If(isDark, Color.LightSkyBlue, Color.Blue)
         End If
 
         For Each child As Control In control.Controls
@@ -102,7 +102,7 @@ Public Module AppThemeUtil
     ''' コンテキストメニューに配色とレンダラーを適用する
     ''' </summary>
     Public Sub ApplyThemeToContextMenu(menu As ContextMenuStrip, isDark As Boolean)
-        menu.Renderer = If(isDark, New DarkToolStripRenderer(), Nothing)
+        If isDark Then menu.Renderer = New DarkToolStripRenderer() Else menu.RenderMode = ToolStripRenderMode.ManagerRenderMode
         menu.BackColor = If(isDark, DarkBarBack, SystemColors.Control)
         menu.ForeColor = If(isDark, Color.White, SystemColors.ControlText)
     End Sub

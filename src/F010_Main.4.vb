@@ -41,7 +41,7 @@ Partial Public Class F010_Main
         ' is preferred, so the dialog starts on that file. Otherwise the history text is used, or
         ' its nearest valid folder.
         If dirHint.Length > 0 AndAlso (dirHint = treeSelectPath OrElse dirHint = treeRootPath) Then
-            If Path.GetDirectoryName(CmbHistory.Text) = dirHint Then
+            If CmbHistory.Text <> "" AndAlso Path.GetDirectoryName(CmbHistory.Text) = dirHint Then
                 sDir = CmbHistory.Text
             Else
                 sDir = dirHint

@@ -39,7 +39,7 @@ Partial Public Class F010_Main
 
         ' ツールバー・メニューのレンダラーをテーマに合わせて設定します。
         If isDark Then
-            ' One renderer instance is shared by all four strips. Setting Nothing in light mode
+            ' One renderer instance is shared by all four strips. ManagerRenderMode in light mode
             ' returns them to the default renderer.
             Dim renderer As New DarkToolStripRenderer()
             MenuStrip1.Renderer = renderer
@@ -47,10 +47,10 @@ Partial Public Class F010_Main
             Me.ToolStrip2.Renderer = renderer
             Me.ToolStrip3.Renderer = renderer
         Else
-            MenuStrip1.Renderer = Nothing
-            Me.ToolStrip1.Renderer = Nothing
-            Me.ToolStrip2.Renderer = Nothing
-            Me.ToolStrip3.Renderer = Nothing
+            MenuStrip1.RenderMode = ToolStripRenderMode.ManagerRenderMode
+            Me.ToolStrip1.RenderMode = ToolStripRenderMode.ManagerRenderMode
+            Me.ToolStrip2.RenderMode = ToolStripRenderMode.ManagerRenderMode
+            Me.ToolStrip3.RenderMode = ToolStripRenderMode.ManagerRenderMode
         End If
 
         ' フォーム上のコントロールにテーマを再帰的に適用します。

@@ -257,13 +257,13 @@ Public Class F031_Edit
                 "エラー", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Exit Sub
         Else
-            ' The name the dialog opened with identifies the entry to update.
+            ' When editing, the name the dialog opened with identifies the entry to update.
             ShortcutViewManager.AddOrUpdate(
                 F010.lvwShortcutView,
                 txtName.Text,
                 txtPath.Text,
                 cmbType.Text,
-                itemName
+                If(AddFlg, Nothing, itemName)
             )
 
             DialogResult = DialogResult.OK

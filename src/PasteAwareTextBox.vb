@@ -314,8 +314,16 @@ Public Class PasteAwareTextBox
             ' Restart grouping, paste is undo/redo stepping
             lastEditTime = DateTime.MinValue
 
-            Dim data As IDataObject = Clipboard.GetDataObject()
-            Dim clipText As String = Clipboard.GetText()
+            Dim data As IDataObject
+            Dim clipText As String
+            Try
+                data = Clipboard.GetDataObject()
+                clipText = Clipboard.GetText()
+            Catch ex As Runtime.Serialization.SerializationException
+                ' Mono can't read the clipboard of some other programs (xclip), not even as text:
+                ' nothing is pasted then.
+                Exit Sub
+            End Try
 
             ' Ctrl+Shift+V as Markdown skip
             If ModifierKeys.HasFlag(Keys.Shift) Then

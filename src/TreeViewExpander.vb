@@ -72,6 +72,8 @@ Module TreeViewExpander
         ' HandleRootMissing checks this root after a watcher error.
         currentRoot = iRootDir
         Dim rootNode As New System.Windows.Forms.TreeNode(Path.GetFileName(iRootDir)) With {.Tag = iRootDir}
+        ' Mono keeps a removed node as SelectedNode after Clear, and a later reload would select it again.
+        iTreeView.SelectedNode = Nothing
         iTreeView.Nodes.Clear()
         iTreeView.Nodes.Add(rootNode)
         LoadDirectory(iRootDir, rootNode, "*.md")

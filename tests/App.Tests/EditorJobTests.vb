@@ -119,6 +119,10 @@ Public Class EditorJobTests
                   RightClick(main)
                   main.RedoToolStripMenuItem.PerformClick()
                   Assert.Equal("one wo", ed.Text)
+                  ' Another program takes the clipboard in a way Mono can't read: pasting must not end the program.
+                  Diagnostics.Process.Start("sh", "-c ""printf other | xclip -selection clipboard >/dev/null 2>&1""").WaitForExit()
+                  Pump(300)
+                  main.PasteToolStripMenuItem.PerformClick()
                   main.ContextMenuStrip2.Close()
                   Close(main)
               End Sub)
@@ -204,6 +208,7 @@ Public Class EditorJobTests
                   Post(ed, &H20A, 120 << 16, Keys.Control)
                   Assert.False(main.IsDisposed, "an error in the wheel handler ended the program")
                   Assert.Equal(size + 1, ed.Font.Size)
+                  Assert.Equal(main.Panel12.ClientSize.Height, ed.Height)
                   Assert.True(WaitFor(Function() IniFileUtil.GetIniData(Ini(), "Editor", "Font.Size", "") = (size + 1).ToString(), 3000))
                   Close(main)
                   IniFileUtil.SetIniData(Ini(), "Editor", "Font.Size", size.ToString())

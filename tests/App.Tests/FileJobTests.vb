@@ -120,11 +120,20 @@ Public Class FileJobTests
     Public Sub J04_OpenMenuOpensTheFileChosenInTheDialog()
         RunUi(Sub()
                   Dim md = NewFile("open.md", Encoding.UTF8.GetBytes("# opened"))
+                  Dim before = Path.Combine(Path.GetDirectoryName(md), "sub", "before.md")
+                  Directory.CreateDirectory(Path.GetDirectoryName(before))
+                  File.WriteAllText(before, "# before")
                   Dim main = OpenMain()
+                  OpenFiles(main, before) ' the tree selects it; opening another file must not bring it back
                   AnswerFileDialog(md)
                   main.OpenToolStripMenuItem.PerformClick()
                   Assert.Equal("# opened", main.txtEditor.Text)
                   Assert.Equal(md, main.CmbHistory.Text)
+                  AnswerNextDialog(DialogResult.OK)
+                  main.CloseToolStripMenuItem.PerformClick() ' New leaves the history box empty
+                  AnswerFileDialog(before)
+                  main.OpenToolStripMenuItem.PerformClick()
+                  Assert.Equal("# before", main.txtEditor.Text)
                   Finish(main)
               End Sub)
     End Sub

@@ -185,6 +185,11 @@ Public Class PreviewJobTests
                       Assert.Equal(Color.FromArgb(37, 37, 38), main.txtEditor.BackColor)
                       Assert.Equal(Color.FromArgb(45, 45, 48), main.MenuStrip1.BackColor)
                       Assert.Contains("data-theme=""dark""", Core(main).DocumentHtml)
+                      IniFileUtil.SetIniData(Ini(), "Display", "Theme", "Light")
+                      main.LoadIniData()
+                      ' Mono paints a strip without a renderer with a NullReferenceException.
+                      Assert.NotNull(main.ToolStrip1.Renderer)
+                      Assert.NotNull(main.ContextMenuStrip1.Renderer)
                       Done(main)
                   End Sub)
         Finally

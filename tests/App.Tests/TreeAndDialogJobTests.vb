@@ -41,10 +41,11 @@ Public Class TreeAndDialogJobTests
     <Fact>
     Public Sub J12_AboutShowsVersionAndFrameworkCopiesTheMailAndReportsTheLink()
         WithMain(Sub(main)
-                     Dim version = "", framework = ""
+                     Dim version = "", framework = "", linkColor As Color
                      Dim linkError = Answer(DialogResult.OK)
                      OnDialog(Of F990_About)(Sub(f)
                                                  version = f.LbllVar.Text
+                                                 linkColor = f.lnkVectorPage.LinkColor
                                                  framework = f.LblTargetFremwork.Text
                                                  f.BtToClipboard.PerformClick()
                                                  CallPrivate(f.lnkVectorPage, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(f.lnkVectorPage.Links(0)))
@@ -53,6 +54,7 @@ Public Class TreeAndDialogJobTests
                      main.AboutToolStripMenuItem.PerformClick()
                      Assert.Equal("ver." & GetType(F010_Main).Assembly.GetName().Version.ToString(), version)
                      Assert.Equal("(.NET Framework 4.8)", framework)
+                     Assert.Equal(255, linkColor.A) ' Mono draws an empty colour transparent
                      Assert.Equal("viewer.author@mail.example", Clipboard.GetText())
                      Assert.StartsWith("リンクを開けませんでした。", linkError.Said)
                  End Sub)
@@ -181,12 +183,12 @@ Public Class TreeAndDialogJobTests
     <Fact>
     Public Sub J32_ShortcutDialogRefusesAnEmptyOrDuplicateNameAndAMissingPath()
         WithMain(Sub(main)
-                     Dim dir = TempDir()
-                     ShortcutViewManager.AddOrUpdate(main.lvwShortcutView, "docs", dir, "folder", "")
+                     Dim dir = TempDir(), name = Path.GetFileName(dir) ' the name the dialog proposes
+                     ShortcutViewManager.AddOrUpdate(main.lvwShortcutView, name, dir, "folder", "")
                      CallPrivate(main, "LoadTreeViewEx", dir)
                      main.TreeView1.SelectedNode = main.TreeView1.Nodes(0)
                      Dim said As New List(Of String)
-                     For Each entry In {({"", dir}), ({" DOCS ", dir}), ({"new", dir & "-gone"})}
+                     For Each entry In {({"", dir}), ({" " & name.ToUpper() & " ", dir}), ({"new", dir & "-gone"})}
                          Dim box = Answer(DialogResult.OK)
                          OnDialog(Of F031_Edit)(Sub(f)
                                                     f.txtName.Text = entry(0)
@@ -200,7 +202,12 @@ Public Class TreeAndDialogJobTests
                      Assert.Contains("名前を指定してください。", said(0))
                      Assert.Contains("この名前は既に登録されています。", said(1))
                      Assert.Contains("パスに指定しているフォルダが存在しません。", said(2))
-                     Assert.Single(main.lvwShortcutView.Items)
+                     OnDialog(Of F031_Edit)(Sub(f)
+                                                f.txtName.Text = "gamma"
+                                                f.btnAccept.PerformClick()
+                                            End Sub)
+                     main.tsbShortcutAdd.PerformClick()
+                     Assert.Equal({name, "gamma"}, main.lvwShortcutView.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
                  End Sub)
     End Sub
 
