@@ -761,8 +761,6 @@ Partial Public Class F010_Main
 
         ' フォントを更新
         txt.Font = New Font(txt.Font.FontFamily, newSize, txt.Font.Style)
-        ' Mono does not lay the parent out again after a font change; the editor keeps filling its pane.
-        txt.Parent.PerformLayout()
 
         ' 最新の値だけを debounce で保存
         fontSizeDebouncer.Debounce(500, newSize, Sub(fontSize As Single)
@@ -790,7 +788,6 @@ Partial Public Class F010_Main
             fontSize = Math.Max(fontSize, 7)
             fontSize = Math.Min(fontSize, 72)
             tb.Font = New Font(tb.Font.FontFamily, fontSize, tb.Font.Style)
-            tb.Parent.PerformLayout()
         End If
     End Sub
 
@@ -802,7 +799,6 @@ Partial Public Class F010_Main
             tb.Font.Name
         )
         tb.Font = New Font(fontSizeString, tb.Font.Size, tb.Font.Style)
-        tb.Parent.PerformLayout()
     End Sub
 
     Public Sub ToastMsgbox(msg As String)

@@ -223,6 +223,12 @@ Public Class PasteAwareTextBox
         CheckSelectionChanged()
     End Sub
 
+    Protected Overrides Sub OnFontChanged(e As EventArgs)
+        MyBase.OnFontChanged(e)
+        ' Mono does not lay the parent out again after a font change; the editor keeps filling its pane.
+        Parent?.PerformLayout()
+    End Sub
+
     Protected Overrides Sub OnTextChanged(e As EventArgs)
         MyBase.OnTextChanged(e)
         ' Raise custom dirty status flag
