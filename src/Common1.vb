@@ -198,11 +198,11 @@ Module Common1
                                                     Dim webPath As String
                                                     ' The comparison ignores case because Windows paths
                                                     ' do. With currentDirectory "C:\docs", webRootPath
-                                                    ' "C:\docs\" and "img\a.png", absPath is
+                                                    ' "C:\docs\" or "C:\docs" and "img\a.png", absPath is
                                                     ' "C:\docs\img\a.png" and webPath is "/img/a.png".
                                                     If Not String.IsNullOrEmpty(webRootPath) AndAlso absPath.StartsWith(webRootPath, StringComparison.OrdinalIgnoreCase) Then
                                                         ' webRootPathが渡されていて、マッチする場合
-                                                        webPath = "/" & absPath.Substring(webRootPath.Length).Replace("\", "/")
+                                                        webPath = "/" & absPath.Substring(webRootPath.Length).TrimStart("\"c, "/"c).Replace("\", "/")
                                                     Else
                                                         ' webRootPathが指定されていない、またはマッチしない場合
                                                         ' ここでは単純にフルパスをウェブパスとして解釈し、スラッシュに変換します。

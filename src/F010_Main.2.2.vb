@@ -423,8 +423,10 @@ Partial Public Class F010_Main
         shortcutWatcher.EnableRaisingEvents = False
         StopIniWatcher()
 
+        Dim owned As Boolean = False
         Try
-            If iniMutex.WaitOne(5000) Then
+            owned = iniMutex.WaitOne(5000)
+            If owned Then
                 ' 排他制御対象の処理
 
                 ' 表示中のmdファイルをiniに記録する（存在しない場合は削除する）
@@ -498,7 +500,8 @@ Partial Public Class F010_Main
                 End If
             End If
         Finally
-            iniMutex.ReleaseMutex()
+            ' After a timeout the mutex is not owned and is not released.
+            If owned Then iniMutex.ReleaseMutex()
         End Try
 
     End Sub

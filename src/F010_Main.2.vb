@@ -202,9 +202,12 @@ Partial Public Class F010_Main
         shortcutWatcher.EnableRaisingEvents = False
         StopIniWatcher()
 
+        Dim owned As Boolean = False
         Try
-            ' If the mutex is not obtained within 5 seconds, nothing at all is saved.
-            If mutex.WaitOne(5000) Then ' 5秒まで待機（環境に応じて調整）
+            ' If the mutex is not obtained within 5 seconds, nothing at all is saved, and it is
+            ' not released either.
+            owned = mutex.WaitOne(5000)
+            If owned Then ' 5秒まで待機（環境に応じて調整）
                 If File.Exists(currentMdFile) Then
                     ' The seed file is never remembered as the last opened file.
                     If currentMdFile = Common1.getSeedTextPath Then
@@ -264,7 +267,7 @@ Partial Public Class F010_Main
                 End If
             End If
         Finally
-            mutex.ReleaseMutex()
+            If owned Then mutex.ReleaseMutex()
         End Try
     End Sub
 

@@ -413,8 +413,10 @@ Partial Public Class F010_Main
         ' html carries the highlighted span markup while text is plain, so the host can offer both
         ' formats.
         sb.AppendLine("        const html = `<pre><code>${code.innerHTML}</code></pre>`;")
-        ' An empty code block posts nothing and leaves the button unchanged.
+        ' An empty code block posts nothing and leaves the button unchanged. A page opened in a
+        ' browser has no WebView2 host to post to, so it puts the text on the clipboard itself.
         sb.AppendLine("        if (text.length > 0) {")
+        sb.AppendLine("          if (!(window.chrome && window.chrome.webview)) navigator.clipboard.writeText(text); else")
         sb.AppendLine("          window.chrome.webview.postMessage(JSON.stringify({")
         sb.AppendLine("            type: 'copy',")
         sb.AppendLine("            text: text,")

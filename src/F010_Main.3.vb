@@ -35,7 +35,9 @@ Partial Public Class F010_Main
         Dim linkHrefLocal As String = linkHref
 
         Dim menu As New ContextMenuStrip()
-        ' Every right-click builds a fresh menu; the field always refers to the latest one.
+        ' Every right-click builds a fresh menu; the field always refers to the latest one, and
+        ' the one it held before is disposed.
+        currentContextMenu?.Dispose()
         currentContextMenu = menu
 
         AppThemeUtil.ApplyThemeToContextMenu(
@@ -134,12 +136,14 @@ Partial Public Class F010_Main
     End Sub
 
     Private Function BuildClipboardHtmlFormat(htmlFragment As String) As String
+        ' With CRLF line ends the formatted header is 13 + 20 + 18 + 24 + 22 = 97 characters, and
+        ' the fragment starts 32 characters later, at 129.
         Dim htmlHeader =
-            "Version:0.9" & Environment.NewLine &
-            "StartHTML:00000097" & Environment.NewLine &
-            "EndHTML:{0}" & Environment.NewLine &
-            "StartFragment:00000133" & Environment.NewLine &
-            "EndFragment:{1}" & Environment.NewLine
+            "Version:0.9" & vbCrLf &
+            "StartHTML:00000097" & vbCrLf &
+            "EndHTML:{0}" & vbCrLf &
+            "StartFragment:00000129" & vbCrLf &
+            "EndFragment:{1}" & vbCrLf
 
         ' The fragment markers tell the paste target which part of the document was copied.
         Dim preAlgin As String = "<html><body><!--StartFragment-->"
@@ -147,12 +151,12 @@ Partial Public Class F010_Main
 
         Dim html As String = preAlgin & htmlFragment & postAlgin
 
-        Dim startHtml As Integer = htmlHeader.Length
+        Dim startHtml As Integer = String.Format(htmlHeader, "00000000", "00000000").Length
         ' The fragment start is just past the start marker, and the fragment end is at the start
-        ' of the end marker.
-        Dim startFragment As Integer = html.IndexOf("<!--StartFragment-->") + "<!--StartFragment-->".Length
-        Dim endFragment As Integer = html.IndexOf("<!--EndFragment-->")
-        Dim endHtml As Integer = startHtml + html.Length
+        ' of the end marker. Offsets count from the start of the header, in UTF-8 bytes.
+        Dim startFragment As Integer = startHtml + html.IndexOf("<!--StartFragment-->") + "<!--StartFragment-->".Length
+        Dim endFragment As Integer = startHtml + System.Text.Encoding.UTF8.GetByteCount(preAlgin & htmlFragment)
+        Dim endHtml As Integer = startHtml + System.Text.Encoding.UTF8.GetByteCount(html)
 
         Return String.Format(htmlHeader, endHtml.ToString("D8"), endFragment.ToString("D8")) & html
     End Function
@@ -807,7 +811,7 @@ Partial Public Class F010_Main
         Dim borderWidth As Integer = 2 ' 任意の太さ
 
         ' 枠線の描画範囲（コントロールの境界）
-        Dim borderRect As New Rectangle(0, 0, Panel1.Width - 1, Panel1.Height - 1)
+        Dim borderRect As New Rectangle(0, 0, Panel7.Width - 1, Panel7.Height - 1)
 
         ' Graphicsオブジェクトを取得して枠線を描画
         Using pen As New Pen(borderColor, borderWidth)
@@ -821,7 +825,7 @@ Partial Public Class F010_Main
         Dim borderWidth As Integer = 2 ' 任意の太さ
 
         ' 枠線の描画範囲（コントロールの境界）
-        Dim borderRect As New Rectangle(0, 0, Panel1.Width - 1, Panel1.Height - 1)
+        Dim borderRect As New Rectangle(0, 0, MenuStrip1.Width - 1, MenuStrip1.Height - 1)
 
         ' Graphicsオブジェクトを取得して枠線を描画
         Using pen As New Pen(borderColor, borderWidth)

@@ -47,7 +47,9 @@ Partial Public Class F010_Main
         Dim linkHrefLocal As String = linkHref
 
         Dim menu As New ContextMenuStrip()
-        ' Every right-click builds a fresh menu; the field always refers to the latest one.
+        ' Every right-click builds a fresh menu; the field always refers to the latest one, and
+        ' the one it held before is disposed.
+        currentContextMenu?.Dispose()
         currentContextMenu = menu
 
         AppThemeUtil.ApplyThemeToContextMenu(
@@ -166,17 +168,18 @@ Partial Public Class F010_Main
             "Version:0.9" & Environment.NewLine &
             "StartHTML:00000097" & Environment.NewLine &
             "EndHTML:{0}" & Environment.NewLine &
-            "StartFragment:00000133" & Environment.NewLine &
+            "StartFragment:00000129" & Environment.NewLine &
             "EndFragment:{1}" & Environment.NewLine
 
         Dim htmlHead As String = "<html><body><!--StartFragment-->"
         Dim htmlFoot As String = "<!--EndFragment--></body></html>"
         Dim fullHtml As String = htmlHead & htmlFragment & htmlFoot
 
-        Dim headerLength As Integer = header.Length
-        Dim endFragment As Integer = fullHtml.IndexOf("<!--EndFragment-->")
+        ' Offsets count from the start of the formatted header, in UTF-8 bytes.
+        Dim headerLength As Integer = String.Format(header, "00000000", "00000000").Length
+        Dim endFragment As Integer = headerLength + Encoding.UTF8.GetByteCount(htmlHead & htmlFragment)
 
-        Return String.Format(header, (headerLength + fullHtml.Length).ToString("D8"), endFragment.ToString("D8")) & fullHtml
+        Return String.Format(header, (headerLength + Encoding.UTF8.GetByteCount(fullHtml)).ToString("D8"), endFragment.ToString("D8")) & fullHtml
     End Function
 
     '---------------------------------------------------------------------------
@@ -206,7 +209,10 @@ Partial Public Class F010_Main
         Dim endHTML As Integer = fullContent.Length
 
         ' 本番座標で書き直し
-        Return String.Format(header, startHTML, endHTML, startFragPos, endFragPos) & fullHtml
+        ' Offsets count UTF-8 bytes; everything but the body is ASCII, so the body's extra bytes
+        ' are added to the offsets after it.
+        Dim extraBytes As Integer = Encoding.UTF8.GetByteCount(htmlBody) - htmlBody.Length
+        Return String.Format(header, startHTML, endHTML + extraBytes, startFragPos, endFragPos + extraBytes) & fullHtml
     End Function
 
     '---------------------------------------------------------------------------
@@ -219,8 +225,9 @@ Partial Public Class F010_Main
             Dim jsSrc As String = System.Text.Json.JsonSerializer.Serialize(imgSrc)
 
             ' The script fetches the image, reads it as a data URL, redraws it on a canvas and
-            ' returns only the Base64 part of a PNG encoding, so the bytes reaching .NET are PNG
-            ' whatever format the page used. An Image load error yields null.
+            ' posts only the Base64 part of a PNG encoding as an 'imageBase64' message, so the
+            ' bytes reaching .NET are PNG whatever format the page used. An Image load error
+            ' yields null, and nothing is posted.
             Dim js As String =
                 "(() => { " &
                 "  return fetch(" & jsSrc & ").then(r=>r.blob()).then(b=>" &
@@ -231,15 +238,16 @@ Partial Public Class F010_Main
                 "      res(c.toDataURL('image/png').split(',')[1])};" &
                 "      im.onerror=()=>res(null);im.src=r.result;" &
                 "    };r.readAsDataURL(b);}));" &
-                " })()"
+                " })().then(d=>{if(d)window.chrome.webview.postMessage(JSON.stringify({type:'imageBase64',data:d}))})"
 
             Dim resultObj As Object =
                 Await WebView21.CoreWebView2.ExecuteScriptAsync(js)
 
             ' ExecuteScriptAsync returns its result as JSON, so a null result arrives as the text
-            ' "null" and a string arrives wrapped in double quotes.
+            ' "null" and a string arrives wrapped in double quotes. It does not wait for a Promise,
+            ' which arrives as "{}": the PNG then comes as the 'imageBase64' message.
             Dim base64Raw As String = resultObj?.ToString()
-            If String.IsNullOrEmpty(base64Raw) OrElse base64Raw = "null" Then
+            If String.IsNullOrEmpty(base64Raw) OrElse base64Raw = "null" OrElse base64Raw = "{}" Then
                 Return
             End If
 

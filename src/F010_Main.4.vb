@@ -264,7 +264,11 @@ Partial Public Class F010_Main
 
         Dim htmlText As String = BuildFullHtml(txtEditor.Text, title, True)
 
-        Dim tempFilePath As String = System.IO.Path.ChangeExtension(System.IO.Path.GetTempFileName(), ".html")
+        ' GetTempFileName creates an empty .tmp file, which is deleted once its name has given the
+        ' .html page's name, so it is not left behind.
+        Dim tempName As String = System.IO.Path.GetTempFileName()
+        Dim tempFilePath As String = System.IO.Path.ChangeExtension(tempName, ".html")
+        File.Delete(tempName)
         File.WriteAllText(tempFilePath, htmlText, System.Text.Encoding.UTF8)
 
         Try
@@ -651,10 +655,10 @@ Partial Public Class F010_Main
             ' position moves up by one. This correction applies that shift in advance. Example:
             ' with A,B,C,D, dragging A to after C gives mark 2, corrected to 1, and 1+1=2 after
             ' removal, so the result is B,C,A,D. Dragging A to before C gives mark 2, corrected to
-            ' 1, so the result is B,A,C,D.
-            If afterItem AndAlso insertIndex > fromIndex Then
+            ' 1, so the result is B,A,C,D. A drop on the item itself, either half, leaves it in place.
+            If afterItem AndAlso insertIndex >= fromIndex Then
                 insertIndex -= 1
-            ElseIf Not afterItem AndAlso insertIndex >= fromIndex Then
+            ElseIf Not afterItem AndAlso insertIndex > fromIndex Then
                 insertIndex -= 1
             End If
 
@@ -750,8 +754,9 @@ Partial Public Class F010_Main
     End Sub
 
     Private Sub ShortcutOpen()
-        ' At least one item must be selected. Column 1 holds the type, compared in lower case, and
-        ' column 2 holds the target path.
+        ' With no item selected nothing is opened. Column 1 holds the type, compared in lower
+        ' case, and column 2 holds the target path.
+        If lvwShortcutView.SelectedItems.Count = 0 Then Return
         Dim item = lvwShortcutView.SelectedItems(0)
         Dim itemType = item.SubItems(1).Text.ToLower()
         Dim itemTarget = item.SubItems(2).Text

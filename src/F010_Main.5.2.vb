@@ -225,7 +225,10 @@ Partial Public Class F010_Main
         Dim finalHtml As String = BuildFullHtml(txtEditor.Text, iTitle, True)
 
         ' The .html extension makes the shell open the temp file in the default browser.
-        Dim tempHtmlPath As String = Path.ChangeExtension(Path.GetTempFileName(), ".html")
+        ' The empty .tmp file that GetTempFileName creates is deleted once it has named the page.
+        Dim tempName As String = Path.GetTempFileName()
+        Dim tempHtmlPath As String = Path.ChangeExtension(tempName, ".html")
+        File.Delete(tempName)
         File.WriteAllText(tempHtmlPath, finalHtml, System.Text.Encoding.UTF8)
         Try
             Dim psi As New ProcessStartInfo(tempHtmlPath) With {
@@ -544,9 +547,10 @@ Partial Public Class F010_Main
             Dim sourceIndex = itemToMove.Index
 
             ' InsertionMark は並び替え前の index に基づいているため、補正が必要
-            If shouldInsertAfter AndAlso originalIndex > sourceIndex Then
+            ' （自分自身の上半分・下半分へのドロップでは位置は変わらない）
+            If shouldInsertAfter AndAlso originalIndex >= sourceIndex Then
                 originalIndex -= 1
-            ElseIf Not shouldInsertAfter AndAlso originalIndex >= sourceIndex Then
+            ElseIf Not shouldInsertAfter AndAlso originalIndex > sourceIndex Then
                 originalIndex -= 1
             End If
 
@@ -641,7 +645,9 @@ Partial Public Class F010_Main
     End Sub
 
     Private Sub ShortcutOpen()
-        ' This requires a selected item. Column 1 holds the kind and column 2 holds the path.
+        ' With no selected item nothing is opened. Column 1 holds the kind and column 2 holds the
+        ' path.
+        If lvwShortcutView.SelectedItems.Count = 0 Then Return
         Dim sItem = lvwShortcutView.SelectedItems(0)
         Dim sKind = sItem.SubItems(1).Text.ToLower
         Dim sPath = sItem.SubItems(2).Text

@@ -552,6 +552,10 @@ Partial Public Class F010_Main
         Dim srcText As String = editor.Text
         Dim selStart As Integer = editor.SelectionStart
         Dim selLength As Integer = editor.SelectionLength
+        ' A match that a search has selected is replaced itself, so the search takes the selection
+        ' in instead of starting past it (downward at its start, upward at its end).
+        If Control.ModifierKeys.HasFlag(Keys.Shift) Then selStart += selLength
+        selLength = 0
 
         Dim foundPos As Integer = -1
         Dim matchedText As String = strSearch

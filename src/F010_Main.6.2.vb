@@ -35,7 +35,7 @@ Partial Public Class F010_Main
                         F031_Edit.type = "file"
                         F031_Edit.path = tmpPath
                     ElseIf System.IO.Directory.Exists(tmpPath) Then
-                        F031_Edit.itemName = Path.GetFileNameWithoutExtension(tmpPath)
+                        F031_Edit.itemName = Path.GetFileName(tmpPath.ToString().TrimEnd("\"c))
                         F031_Edit.type = "folder"
                         F031_Edit.path = tmpPath
                     End If
@@ -46,7 +46,8 @@ Partial Public Class F010_Main
                 F031_Edit.type = "file"
                 F031_Edit.path = currentMdFile
             ElseIf System.IO.Directory.Exists(currentMdDirectory) Then
-                F031_Edit.itemName = Path.GetFileNameWithoutExtension(currentMdDirectory)
+                ' A folder name keeps its dots, and the folder's trailing backslash is dropped first.
+                F031_Edit.itemName = Path.GetFileName(currentMdDirectory.TrimEnd("\"c))
                 F031_Edit.type = "folder"
                 F031_Edit.path = currentMdDirectory
             End If

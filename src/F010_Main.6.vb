@@ -205,8 +205,12 @@ Partial Public Class F010_Main
     End Sub
     Private Sub OnIniChanged(sender As Object, e As FileSystemEventArgs)
         ' 連続通知対策
-        debounceTimer.Stop()
-        debounceTimer.Start()
+        ' StopIniWatcher clears the timer before it stops the watcher, so an event that arrives
+        ' in between finds Nothing and does nothing.
+        Dim timer = debounceTimer
+        If timer Is Nothing Then Return
+        timer.Stop()
+        timer.Start()
     End Sub
 
     ''' <summary>

@@ -447,8 +447,12 @@ Partial Public Class F010_Main
     ''' <param name="e"></param>
     Private Sub OnIniChanged(sender As Object, e As FileSystemEventArgs)
         ' デバウンス（デバッグによる複数書き込み対策）
-        debounceTimer.Stop()
-        debounceTimer.Start()
+        ' StopIniWatcher clears the timer before it stops the watcher, so an event that arrives
+        ' in between finds Nothing and does nothing.
+        Dim timer = debounceTimer
+        If timer Is Nothing Then Return
+        timer.Stop()
+        timer.Start()
     End Sub
 
     Private Function GetEffectiveHtmlThemeName() As String

@@ -361,7 +361,12 @@ Partial Public Class F010_Main
         lvwShortcutView.AllowDrop = True
         ShortcutViewManager.Initialize(lvwShortcutView, scaleFactor)
         Dim shortcutPath As String = Common1.getShortcutPath()
-        ShortcutViewManager.Load(lvwShortcutView, shortcutPath)
+        ' An unreadable shortcut file is reported, and the start goes on with an empty list.
+        Try
+            ShortcutViewManager.Load(lvwShortcutView, shortcutPath)
+        Catch ex As Exception
+            ShowError("ショートカットの読み込みに失敗しました。", ex)
+        End Try
         With lvwShortcutView
             .Dock = DockStyle.Fill
             .View = View.Details

@@ -498,7 +498,12 @@ Partial Public Class F010_Main
         '② ショートカット一覧を読み込んで ListView に表示する（既存XMLを復元）
         ' 戻り値は使用しないので、代入を行わずに呼び出す
         Dim xmlPath = getShortcutPath()
-        ShortcutViewManager.Load(lvwShortcutView, xmlPath)
+        ' 読み込めないXMLはエラー表示して空の一覧で続行する
+        Try
+            ShortcutViewManager.Load(lvwShortcutView, xmlPath)
+        Catch ex As Exception
+            ShowError("ショートカットの読み込みに失敗しました。", ex)
+        End Try
 
         lvwShortcutView.Dock = DockStyle.Fill
         lvwShortcutView.View = View.Details

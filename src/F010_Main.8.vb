@@ -27,10 +27,13 @@ Partial Public Class F010_Main
     Private Async Sub MdToHtml(iMarkdownText As String, Optional iTitle As String = "")
         Dim TitleStr = If(iTitle = "", MarkdownUtil.GetSafeHtmlTitle(txtEditor.Text, "無題", 60), iTitle)
 
-        ' isInitialized is set right after the await, so settings, handlers and host mappings are
-        ' applied to the CoreWebView2 only once.
+        ' isInitialized is checked again after the await, so settings, handlers and host mappings
+        ' are applied to the CoreWebView2 only once, even when a second render waited on the same
+        ' start-up.
         If Not isInitialized Then
             Await WebView21.EnsureCoreWebView2Async(Nothing, Nothing) ' 初期化
+        End If
+        If Not isInitialized Then
             isInitialized = True
             Dim settings = WebView21.CoreWebView2.Settings
             settings.AreDefaultContextMenusEnabled = False
@@ -162,20 +165,26 @@ $"
                     Exit Function
                 End If
 
-                If UpdateHelper.IsVersionCheckDue(UpdateHelper.GetUpdateCycle()) Then
-                    Dim newVersionExists As Boolean = Await CheckVectorUpdateAsync()
-                    ' CheckVectorUpdateAsync returns True whenever a version was read and parsed,
-                    ' newer or not. The timestamp is therefore stored after any completed check,
-                    ' and read or parse failures leave it unchanged so the next start retries.
-                    If newVersionExists Then
-                        ' バージョン確認が完了した場合に確認日時を記録
-                        Try
-                            IniFileUtil.SetIniData(IniFileUtil.GetIniPath(), "VersionCheck", "LastCheckedAt", Now.ToString("yyyy/MM/dd HH:mm:ss"))
-                        Catch ex As Exception
-                            ' 無視して処理を終了します。
-                        End Try
+                ' Ownership is given back before Using closes the handle, also after an error, so
+                ' the mutex is not left owned by this thread until it ends.
+                Try
+                    If UpdateHelper.IsVersionCheckDue(UpdateHelper.GetUpdateCycle()) Then
+                        Dim newVersionExists As Boolean = Await CheckVectorUpdateAsync()
+                        ' CheckVectorUpdateAsync returns True whenever a version was read and parsed,
+                        ' newer or not. The timestamp is therefore stored after any completed check,
+                        ' and read or parse failures leave it unchanged so the next start retries.
+                        If newVersionExists Then
+                            ' バージョン確認が完了した場合に確認日時を記録
+                            Try
+                                IniFileUtil.SetIniData(IniFileUtil.GetIniPath(), "VersionCheck", "LastCheckedAt", Now.ToString("yyyy/MM/dd HH:mm:ss"))
+                            Catch ex As Exception
+                                ' 無視して処理を終了します。
+                            End Try
+                        End If
                     End If
-                End If
+                Finally
+                    mutex.ReleaseMutex()
+                End Try
             End Using
         Catch ex As Exception
             ShowError("バージョンチェック中にエラーが発生しました。", ex)

@@ -21,11 +21,13 @@ Partial Public Class F010_Main
         ' タイトル決定
         Dim pageTitle As String = If(titleOverride = "", MarkdownUtil.GetSafeHtmlTitle(txtEditor.Text, "無題", 60), titleOverride)
 
-        ' Settings, handlers and script mappings are attached once. Later calls reuse the same
-        ' CoreWebView2.
+        ' Settings, handlers and script mappings are attached once, by the first call to resume
+        ' after the await; a call that waited on the same start-up skips them. Later calls reuse
+        ' the same CoreWebView2.
         If Not isInitialized Then
             Await WebView21.EnsureCoreWebView2Async()
-
+        End If
+        If Not isInitialized Then
             isInitialized = True
 
             ' 通常動作を抑制する設定（右クリック・ズーム・DevTools など）

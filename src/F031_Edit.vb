@@ -238,7 +238,9 @@ Public Class F031_Edit
         Function(item) item.Text.Equals(txtName.Text, StringComparison.OrdinalIgnoreCase)) Then
             If AddFlg = True Then
                 ErrMsg = ErrMsg & "・この名前は既に登録されています。" & Convert.ToChar(10)
-            ElseIf itemName <> txtName.Text Then
+            ElseIf Not String.Equals(itemName, txtName.Text, StringComparison.OrdinalIgnoreCase) Then
+                ' Like the duplicate check, the entry's own name is compared ignoring case, so a
+                ' rename that changes only the case is the entry itself.
                 ErrMsg = ErrMsg & "・この名前は既に登録されています。" & Convert.ToChar(10)
             End If
         End If
@@ -389,8 +391,12 @@ Public Class F031_Edit
     Private Sub OnIniChanged(sender As Object, e As FileSystemEventArgs)
         ' Stopping and restarting resets the 300 ms wait, so a burst of Changed and Created events
         ' for one save causes a single reload, 300 ms after the last event.
-        debounceTimer.Stop()
-        debounceTimer.Start()
+        ' StopIniWatcher clears the timer before it stops the watcher, so an event that arrives
+        ' in between finds Nothing and does nothing.
+        Dim timer = debounceTimer
+        If timer Is Nothing Then Return
+        timer.Stop()
+        timer.Start()
     End Sub
 #End Region
 End Class

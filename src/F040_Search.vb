@@ -507,8 +507,12 @@ Public Class F040_Search
     Private Sub OnIniChanged(sender As Object, e As FileSystemEventArgs)
         ' Stopping and starting restarts the 300 ms one-shot countdown. A burst of file events
         ' then produces a single reload 300 ms after the last event.
-        debounceTimer.Stop()
-        debounceTimer.Start()
+        ' StopIniWatcher clears the timer before it stops the watcher, so an event that arrives
+        ' in between finds Nothing and does nothing.
+        Dim timer = debounceTimer
+        If timer Is Nothing Then Return
+        timer.Stop()
+        timer.Start()
     End Sub
 
     Private Sub OnIniChangedAfterDelay()

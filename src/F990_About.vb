@@ -185,8 +185,12 @@ Public Class F990_About
 
     Private Sub OnIniChanged(sender As Object, e As FileSystemEventArgs)
         ' 毎回リセットしてデバウンス
-        debounceTimer.Stop()
-        debounceTimer.Start()
+        ' StopIniWatcher clears the timer before it stops the watcher, so an event that arrives
+        ' in between finds Nothing and does nothing.
+        Dim timer = debounceTimer
+        If timer Is Nothing Then Return
+        timer.Stop()
+        timer.Start()
     End Sub
 
     Private Sub F990_About_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing

@@ -51,8 +51,9 @@ Friend Module ImageToolkit
         Dim ratioY As Single = maxSize.Height / originalImage.Height
         Dim ratio As Single = Math.Min(ratioX, ratioY)
 
-        Dim newWidth As Integer = CInt(originalImage.Width * ratio)
-        Dim newHeight As Integer = CInt(originalImage.Height * ratio)
+        ' A side that would round to 0 pixels is kept at 1, the smallest size a Bitmap can have.
+        Dim newWidth As Integer = Math.Max(1, CInt(originalImage.Width * ratio))
+        Dim newHeight As Integer = Math.Max(1, CInt(originalImage.Height * ratio))
         Dim newSize As New Size(newWidth, newHeight)
 
         Return ResizeImageHighQuality(originalImage, newSize, interpolation)

@@ -161,11 +161,12 @@ Module IniControl
                     Continue For
                 End If
                 ' key チェック (例: key=value の行)
-                If trimmedLine.StartsWith(key & "=", StringComparison.OrdinalIgnoreCase) Then
+                If trimmedLine.Contains("=") AndAlso String.Equals(trimmedLine.Split("="c)(0).Trim(), key, StringComparison.OrdinalIgnoreCase) Then
                     ' 既存の key が見つかったので更新
                     lines(i) = key & "=" & value
-                    ' Only lines that begin with the key directly followed by "=", case ignored,
-                    ' reach here. The whole line is replaced, dropping any indentation.
+                    ' Only lines whose name before the first "=", trimmed, is the key, case
+                    ' ignored, reach here, as GetIniData reads them. The whole line is replaced,
+                    ' dropping any indentation and spacing.
                     foundKey = True
                     Exit For
                 End If
@@ -229,6 +230,7 @@ Module IniControl
                 mutex.ReleaseMutex()
             Catch ex As Exception
             End Try
+            mutex.Dispose()
         End Try
 
         Return result
@@ -286,8 +288,8 @@ Module IniControl
             ' 指定セクション内で key を検索
             If isTargetSection AndAlso
                (Not trimmed.StartsWith(";")) AndAlso
-               (trimmed <> "") AndAlso
-               trimmed.StartsWith(key & "=", StringComparison.OrdinalIgnoreCase) Then
+               trimmed.Contains("=") AndAlso
+               String.Equals(trimmed.Split("="c)(0).Trim(), key, StringComparison.OrdinalIgnoreCase) Then
 
                 ' 削除対象の行番号を記録
                 indexesToRemove.Add(i)
@@ -409,17 +411,18 @@ Module IniControl
         If bytes.Length >= 3 AndAlso bytes(0) = &HEF AndAlso bytes(1) = &HBB AndAlso bytes(2) = &HBF Then
             Return Encoding.UTF8
         End If
-        If bytes.Length >= 2 AndAlso bytes(0) = &HFF AndAlso bytes(1) = &HFE Then
-            Return Encoding.Unicode
-        End If
-        If bytes.Length >= 2 AndAlso bytes(0) = &HFE AndAlso bytes(1) = &HFF Then
-            Return Encoding.BigEndianUnicode
-        End If
+        ' UTF-32 LE is tested before UTF-16 LE, because its BOM FF FE 00 00 also begins with FF FE.
         If bytes.Length >= 4 AndAlso bytes(0) = &HFF AndAlso bytes(1) = &HFE AndAlso bytes(2) = &H0 AndAlso bytes(3) = &H0 Then
             Return Encoding.UTF32
         End If
         If bytes.Length >= 4 AndAlso bytes(0) = &H0 AndAlso bytes(1) = &H0 AndAlso bytes(2) = &HFE AndAlso bytes(3) = &HFF Then
             Return New UTF32Encoding(bigEndian:=True, byteOrderMark:=True)
+        End If
+        If bytes.Length >= 2 AndAlso bytes(0) = &HFF AndAlso bytes(1) = &HFE Then
+            Return Encoding.Unicode
+        End If
+        If bytes.Length >= 2 AndAlso bytes(0) = &HFE AndAlso bytes(1) = &HFF Then
+            Return Encoding.BigEndianUnicode
         End If
 
         ' UTF-8（BOMなし）判定
@@ -512,7 +515,8 @@ Module IniControl
             ' 走査中のセクションが目的セクションならキーを収集
             If String.Equals(currentSection, section, StringComparison.OrdinalIgnoreCase) Then
 
-                If trimmed.Contains("=") Then
+                ' Comment lines are skipped, as GetIniData skips them.
+                If trimmed.Contains("=") AndAlso Not trimmed.StartsWith(";") Then
                     ' "key=..." という形式の行を想定
                     Dim parts = trimmed.Split("="c, 2)
                     Dim keyName = parts(0).Trim()
@@ -611,7 +615,9 @@ Module IniControl
         Dim allLines As New List(Of String)
         Dim detectedEncoding As Text.Encoding
 
-        Using reader As New StreamReader(path, True)
+        ' The file is read and written back in the encoding DetectEncoding gives, so a Shift_JIS
+        ' or UTF-16 file stays as it is.
+        Using reader As New StreamReader(path, DetectEncoding(path), True)
             detectedEncoding = reader.CurrentEncoding
             While Not reader.EndOfStream
                 allLines.Add(reader.ReadLine())

@@ -125,9 +125,9 @@ Friend Module IniFileUtil
             ' section's last line. An empty section at the end of the file gives an empty range.
             For i As Integer = sectionIndex + 1 To If(keyInsertIndex >= 0, keyInsertIndex, lines.Count - 1)
                 Dim trimmedLine As String = lines(i).Trim()
-                ' The key must be followed directly by '='. Comment and blank lines are never
-                ' matched.
-                If Not trimmedLine.StartsWith(";") AndAlso trimmedLine <> "" AndAlso trimmedLine.StartsWith(key & "=", StringComparison.OrdinalIgnoreCase) Then
+                ' The key is matched as GetIniData reads it: the name before the first '=',
+                ' trimmed. Comment and blank lines are never matched.
+                If Not trimmedLine.StartsWith(";") AndAlso trimmedLine.Contains("=") AndAlso String.Equals(trimmedLine.Split("="c)(0).Trim(), key, StringComparison.OrdinalIgnoreCase) Then
                     ' The line is rewritten as key=value, which drops any original spacing.
                     lines(i) = key & "=" & value
                     keyReplaced = True
@@ -193,6 +193,7 @@ Friend Module IniFileUtil
             Catch ex As Exception
                 ' ロック解放時のエラーは無視
             End Try
+            mutex.Dispose()
         End Try
 
         Return result
@@ -232,7 +233,7 @@ Friend Module IniFileUtil
                 Else
                     withinSection = False ' 別のセクションになった場合
                 End If
-            ElseIf withinSection AndAlso Not trimmedLine.StartsWith(";") AndAlso trimmedLine <> "" AndAlso trimmedLine.StartsWith(key & "=", StringComparison.OrdinalIgnoreCase) Then
+            ElseIf withinSection AndAlso Not trimmedLine.StartsWith(";") AndAlso trimmedLine.Contains("=") AndAlso String.Equals(trimmedLine.Split("="c)(0).Trim(), key, StringComparison.OrdinalIgnoreCase) Then
                 indicesToRemove.Add(i)
             End If
         Next
@@ -446,8 +447,8 @@ Friend Module IniFileUtil
             If trimmedLine.StartsWith("[") AndAlso trimmedLine.EndsWith("]") Then
                 currentSection = trimmedLine.Substring(1, trimmedLine.Length - 2).Trim()
             ElseIf String.Equals(currentSection, section, StringComparison.OrdinalIgnoreCase) Then
-                ' キー=値行をチェック
-                If trimmedLine.Contains("=") Then
+                ' キー=値行をチェック（コメント行は GetIniData と同じく読み飛ばす）
+                If trimmedLine.Contains("=") AndAlso Not trimmedLine.StartsWith(";") Then
                     Dim parts As String() = trimmedLine.Split({"="c}, 2)
                     Dim key As String = parts(0).Trim()
 
@@ -551,7 +552,9 @@ Friend Module IniFileUtil
         Dim lines As New List(Of String)
         Dim enc As Encoding
 
-        Using sr As New StreamReader(path, True)
+        ' The file is read and written back in the encoding the other readers detect, so a
+        ' Shift_JIS or UTF-16 file stays as it is.
+        Using sr As New StreamReader(path, DetectEncoding(path), True)
             enc = sr.CurrentEncoding
             Dim l As String
             While Not sr.EndOfStream

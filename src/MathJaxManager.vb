@@ -270,7 +270,8 @@ Public Module MathJaxManager
         Dim lastException As Exception = Nothing
 
         ' Three attempts with waits of 2 s and then 4 s, and no wait after the last. Cancellation
-        ' is excluded from the filter, so it ends the loop at once.
+        ' by the token is excluded from the filter, so it ends the loop at once; a client timeout
+        ' also arrives as a cancellation, with the token not cancelled, and is retried.
         For attempt As Integer = 1 To 3
 
             Dim shouldRetry As Boolean = False
@@ -290,7 +291,7 @@ Public Module MathJaxManager
 
                 End Using
 
-            Catch ex As Exception When Not (TypeOf ex Is OperationCanceledException)
+            Catch ex As Exception When Not (TypeOf ex Is OperationCanceledException AndAlso cancellationToken.IsCancellationRequested)
 
                 lastException = ex
 
@@ -378,7 +379,7 @@ Public Module MathJaxManager
 
                 Return
 
-            Catch ex As Exception When Not (TypeOf ex Is OperationCanceledException)
+            Catch ex As Exception When Not (TypeOf ex Is OperationCanceledException AndAlso cancellationToken.IsCancellationRequested)
 
                 lastException = ex
 

@@ -140,13 +140,16 @@ Public Class PasteAwareTextBox
 
         ' Undo履歴記録
         ' 文字入力・削除・Enter・BackSpace・Deleteキー・スペース・通常文字キーなど
+        ' Ctrl+文字はショートカット（Ctrl+X を除く）。Ctrl なしの記号・テンキー・IME (ProcessKey) も文字入力
         Dim isTextInputKey As Boolean =
                 (e.KeyCode = Keys.Delete OrElse
                  e.KeyCode = Keys.Back OrElse
                  e.KeyCode = Keys.Space OrElse
                  e.KeyCode = Keys.Enter OrElse
-                 (e.KeyCode >= Keys.A AndAlso e.KeyCode <= Keys.Z) OrElse
-                 (e.KeyCode >= Keys.D0 AndAlso e.KeyCode <= Keys.D9)
+                 (e.KeyCode >= Keys.A AndAlso e.KeyCode <= Keys.Z AndAlso (Not e.Control OrElse e.KeyCode = Keys.X)) OrElse
+                 (e.KeyCode >= Keys.D0 AndAlso e.KeyCode <= Keys.D9) OrElse
+                 (Not e.Control AndAlso e.KeyCode >= Keys.NumPad0 AndAlso e.KeyCode <= Keys.Divide) OrElse
+                 (Not e.Control AndAlso e.KeyCode >= Keys.OemSemicolon AndAlso e.KeyCode <= Keys.ProcessKey)
                 )
 
         If Not isPerformingUndoRedo Then
@@ -170,6 +173,7 @@ Public Class PasteAwareTextBox
             lastEditTime = DateTime.MinValue
             HandlePaste(True)
             e.Handled = True
+            e.SuppressKeyPress = True
         End If
     End Sub
 
@@ -538,6 +542,8 @@ Public Class PasteAwareTextBox
 
     Protected Overrides Sub OnHandleCreated(e As EventArgs)
         MyBase.OnHandleCreated(e)
+        ' ハンドル再作成時はパネルとハンドラを追加しない
+        If selectionUnderline IsNot Nothing Then Return
         selectionUnderline = New Panel With {
             .Height = 1,
             .BackColor = Color.LightGray,
@@ -670,11 +676,11 @@ Public Class PasteAwareTextBox
             Return _showSelectionUnderline
         End Get
         Set(value As Boolean)
-            ' Invalidate does not move or recolor the panel. It only changes on the next event
-            ' handled by UpdateSelectionUnderline.
+            ' Invalidate does not move or recolor the panel, so UpdateSelectionUnderline is run too.
             If _showSelectionUnderline <> value Then
                 _showSelectionUnderline = value
                 Me.Invalidate()
+                If IsHandleCreated Then UpdateSelectionUnderline(Me, EventArgs.Empty)
             End If
         End Set
     End Property
@@ -689,6 +695,7 @@ Public Class PasteAwareTextBox
             If _selectionUnderlineColor <> value Then
                 _selectionUnderlineColor = value
                 Me.Invalidate()
+                If IsHandleCreated Then UpdateSelectionUnderline(Me, EventArgs.Empty)
             End If
         End Set
     End Property

@@ -167,16 +167,21 @@ Public Class PasteAwareTextBox
         End If
 
         ' --- Handled detection of key down ---
+        ' Letters with Ctrl are shortcuts (copy, select all) and change no text, except Ctrl+X.
+        ' Punctuation, the numeric keypad and input-method keys (ProcessKey) type text too, when
+        ' Ctrl is not held.
         Dim IsEditKey As Boolean =
             (e.KeyCode = Keys.Delete OrElse
              e.KeyCode = Keys.Back OrElse
              e.KeyCode = Keys.Space OrElse
              e.KeyCode = Keys.Enter OrElse
-             (e.KeyCode >= Keys.A AndAlso e.KeyCode <= Keys.Z) OrElse
-             (e.KeyCode >= Keys.D0 AndAlso e.KeyCode <= Keys.D9))
+             (e.KeyCode >= Keys.A AndAlso e.KeyCode <= Keys.Z AndAlso (Not e.Control OrElse e.KeyCode = Keys.X)) OrElse
+             (e.KeyCode >= Keys.D0 AndAlso e.KeyCode <= Keys.D9) OrElse
+             (Not e.Control AndAlso e.KeyCode >= Keys.NumPad0 AndAlso e.KeyCode <= Keys.Divide) OrElse
+             (Not e.Control AndAlso e.KeyCode >= Keys.OemSemicolon AndAlso e.KeyCode <= Keys.ProcessKey))
 
         ' Only keys in IsEditKey take snapshots, and they are taken before the base control
-        ' applies the key. Arrows, punctuation and Tab never push history.
+        ' applies the key. Arrows and Tab never push history.
         If Not isPerformingUndoRedo AndAlso IsEditKey Then
             ' --- Save history/undo based by interval ---
             Dim now As DateTime = DateTime.Now
@@ -805,6 +810,8 @@ Public Class PasteAwareTextBox
 
     Protected Overrides Sub OnHandleCreated(e As EventArgs)
         MyBase.OnHandleCreated(e)
+        ' A recreated handle keeps the panel and the handlers added the first time.
+        If selectionUnderline IsNot Nothing Then Return
         selectionUnderline = New Panel() With {
             .Height = 1,
             .BackColor = Color.LightGray,
@@ -957,6 +964,7 @@ Public Class PasteAwareTextBox
             If _showSelectionUnderline <> value Then
                 _showSelectionUnderline = value
                 Invalidate() ' 重新繪製
+                If IsHandleCreated Then UpdateSelectionUnderline(Me, EventArgs.Empty)
             End If
         End Set
     End Property
@@ -972,6 +980,7 @@ Public Class PasteAwareTextBox
             If _selectionUnderlineColor <> value Then
                 _selectionUnderlineColor = value
                 Invalidate()
+                If IsHandleCreated Then UpdateSelectionUnderline(Me, EventArgs.Empty)
             End If
         End Set
     End Property

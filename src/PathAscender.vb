@@ -35,12 +35,14 @@ Module PathAscender
         Try
             Dim currentPath As String = iPath
             ' Climbs one level per pass, e.g. missing "C:\a\b\c" tries "C:\a\b" and then "C:\a".
-            ' GetDirectoryName gives Nothing at a root, which ends the loop.
+            ' A climb stops before the drive root ("C:\" or "/"), for which GetDirectoryName gives
+            ' Nothing, so the fallback path is tried; a root given itself is still found.
             While Not String.IsNullOrWhiteSpace(currentPath)
                 If System.IO.Directory.Exists(currentPath) Then
                     Return currentPath
                 End If
                 currentPath = System.IO.Path.GetDirectoryName(currentPath)
+                If System.IO.Path.GetDirectoryName(currentPath) Is Nothing Then Exit While
             End While
         Catch ex As Exception
         End Try

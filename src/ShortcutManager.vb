@@ -19,11 +19,11 @@ Public Class ShortcutManager
     ''' </summary>
     ''' <param name="xmlPath"></param>
     Public Sub LoadFromXml(xmlPath As String)
-        ' Cleared first, so a missing file, a wrong root or a parse failure all leave the list
-        ' empty or partial.
+        ' Cleared first, so a missing file or a wrong root leaves the list empty. A read or parse
+        ' failure is passed to the caller.
         Items.Clear()
         If System.IO.File.Exists(xmlPath) Then
-            ' Any exception ends loading silently. Entries added before the failure stay in Items.
+            ' Any exception ends loading and goes to the caller, which keeps the list it shows.
             Try
                 Dim doc As New XmlDocument()
                 doc.Load(xmlPath)
@@ -49,6 +49,7 @@ Public Class ShortcutManager
                 Next
             Catch ex As Exception
                 ' エラーハンドリング（必要ならログを残す）
+                Throw
             End Try
         End If
     End Sub

@@ -36,9 +36,9 @@ Module EncodingOptions
     Public Function GetEncoding(flags As TextEncodingFlags) As System.Text.Encoding
         Dim hasBOM As Boolean = (flags And TextEncodingFlags.BOM) = TextEncodingFlags.BOM
 
-        ' Only BOM is masked off, so the value must hold exactly one encoding bit. Any extra bit
-        ' leads to the UTF-8 branch.
-        Select Case (flags And Not TextEncodingFlags.BOM)
+        ' BOM and the line-ending bits are masked off, so the value must hold exactly one encoding
+        ' bit. None or more than one leads to the UTF-8 branch.
+        Select Case (flags And &HFE) ' マスク：0000 0000 1111 1110（=BOM 以外のエンコーディング）
             Case TextEncodingFlags.UTF8
                 Return If(hasBOM, New System.Text.UTF8Encoding(True), New System.Text.UTF8Encoding(False))
             Case TextEncodingFlags.UTF16

@@ -7,13 +7,14 @@ Module TextEncodingUtils
     Public Function DetectEncoding(filePath As String, defaultEnc As System.Text.Encoding) As System.Text.Encoding
         Using stream As New System.IO.FileStream(filePath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
             ' The array holds four bytes (indices 0 to 3). Bytes that Read does not fill stay
-            ' zero, so a file shorter than four bytes is compared against zeros.
+            ' zero, so a file shorter than four bytes is compared against zeros; the UTF-32 LE
+            ' BOM therefore needs all four bytes read, or a bare UTF-16 LE BOM would match it.
             Dim bom(3) As Byte
-            stream.Read(bom, 0, bom.Length)
+            Dim bomLength As Integer = stream.Read(bom, 0, bom.Length)
 
             '★BOM判定
             'UTF-32 LE BOM.
-            If bom(0) = &HFF AndAlso bom(1) = &HFE AndAlso bom(2) = 0 AndAlso bom(3) = 0 Then '&HFF, &HFE, &H00, &H00
+            If bomLength = 4 AndAlso bom(0) = &HFF AndAlso bom(1) = &HFE AndAlso bom(2) = 0 AndAlso bom(3) = 0 Then '&HFF, &HFE, &H00, &H00
                 Return System.Text.Encoding.UTF32
 
                 'UTF-32 BE BOM.

@@ -134,17 +134,19 @@ Public Class ToastForm
         ' A zero size yields no region.
         If w <= 0 OrElse h <= 0 Then Return Nothing
 
-        Dim path As New GraphicsPath()
-        path.StartFigure()
+        ' The Region copies the path, so the path is disposed when the Region is made.
+        Using path As New GraphicsPath()
+            path.StartFigure()
 
-        ' Each arc box is radius by radius, so a value of 12 rounds the corners over 6 pixels.
-        path.AddArc(New Rectangle(0, 0, radius, radius), 180, 90) ' 左上
-        path.AddArc(New Rectangle(w - radius, 0, radius, radius), -90, 90) ' 右上
-        path.AddArc(New Rectangle(w - radius, h - radius, radius, radius), 0, 90) ' 右下
-        path.AddArc(New Rectangle(0, h - radius, radius, radius), 90, 90) ' 左下
+            ' Each arc box is radius by radius, so a value of 12 rounds the corners over 6 pixels.
+            path.AddArc(New Rectangle(0, 0, radius, radius), 180, 90) ' 左上
+            path.AddArc(New Rectangle(w - radius, 0, radius, radius), -90, 90) ' 右上
+            path.AddArc(New Rectangle(w - radius, h - radius, radius, radius), 0, 90) ' 右下
+            path.AddArc(New Rectangle(0, h - radius, radius, radius), 90, 90) ' 左下
 
-        path.CloseFigure()
-        Return New Region(path)
+            path.CloseFigure()
+            Return New Region(path)
+        End Using
 
     End Function
 

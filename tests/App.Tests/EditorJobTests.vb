@@ -82,6 +82,15 @@ Public Class EditorJobTests
                   Assert.Equal("x", ed.Text)
                   Press(ed, Keys.Control Or Keys.Y)
                   Assert.Equal("xa", ed.Text)
+                  ' A shortcut that changes no text keeps the redo step; punctuation is an undo step.
+                  Press(ed, Keys.Control Or Keys.Z)
+                  Press(ed, Keys.Control Or Keys.C)
+                  Press(ed, Keys.Control Or Keys.Y)
+                  Assert.Equal("xa", ed.Text)
+                  Press(ed, Keys.OemPeriod)
+                  Assert.Equal("xa.", ed.Text)
+                  Press(ed, Keys.Control Or Keys.Z)
+                  Assert.Equal("xa", ed.Text)
                   Close(main)
               End Sub)
     End Sub
@@ -308,16 +317,19 @@ Public Class EditorJobTests
     Public Sub J25_ReplaceReplacesTheNextMatchAndReplaceAllEveryOne()
         RunUi(Sub()
                   Dim main = OpenMain()
-                  Dim ed = Editor(main, "a-b a-b a-b")
+                  Dim ed = Editor(main, "a-b a-b a-b a-b")
                   ed.Select(0, 0)
                   Dim dlg = OpenSearch(main, main.tsbReplace)
                   dlg.txtSearch1.Text = "a-b"
                   dlg.txtSearch2.Text = "X"
                   dlg.btnReplaceSingle.PerformClick()
-                  Assert.Equal("X a-b a-b", ed.Text)
+                  Assert.Equal("X a-b a-b a-b", ed.Text)
+                  dlg.btnSearch.PerformClick() ' the match found and selected is the one replaced
+                  dlg.btnReplaceSingle.PerformClick()
+                  Assert.Equal("X X a-b a-b", ed.Text)
                   Dim box = AnswerNextDialog(DialogResult.OK)
                   dlg.btnReplaceAll.PerformClick()
-                  Assert.Equal("X X X", ed.Text)
+                  Assert.Equal("X X X X", ed.Text)
                   Assert.Equal("2 個のアイテムを置換しました。", box.Said)
                   CloseSearch(dlg)
                   Close(main)

@@ -117,7 +117,17 @@ Public Class FileJobTests
     End Sub
 
     <Fact>
+    Public Sub J01_ASettingsFileStartingWithABlankLineKeepsItsShiftJisText()
+        Dim ini = NewFile("App.ini", Encoding.GetEncoding(932).GetBytes(vbCrLf & "[MD]" & vbCrLf & "FilePath=C:\メモ\a.md" & vbCrLf))
+        CallPrivate(GetType(IniFileUtil), "RemoveLeadingBlankLine", ini)
+        Assert.Equal("C:\メモ\a.md", IniFileUtil.GetIniData(ini, "MD", "FilePath"))
+    End Sub
+
+    <Fact>
     Public Sub J04_OpenMenuOpensTheFileChosenInTheDialog()
+        ' A path whose folders are all gone gives the fallback folder, not the drive root.
+        Dim fallback = TempDir()
+        Assert.Equal(fallback, PathAscender.ResolveValidDirectory("/gone-" & Guid.NewGuid().ToString("N") & "/sub/a.md", fallback))
         RunUi(Sub()
                   Dim md = NewFile("open.md", Encoding.UTF8.GetBytes("# opened"))
                   Dim before = Path.Combine(Path.GetDirectoryName(md), "sub", "before.md")
@@ -200,6 +210,51 @@ Public Class FileJobTests
                   IniFileUtil.DelIniSection(Ini(), "MD")
                   IniFileUtil.DelIniKey(Ini(), "F010_Main", "Editor.Visible")
                   Clean()
+              End Sub)
+    End Sub
+
+    ' The last file written by hand with spaces around "=" is replaced on closing, and deleted by the same rule.
+    <Fact>
+    Public Sub J09_ClosingReplacesALastFileLineWrittenWithSpaces()
+        RunUi(Sub()
+                  Dim md = NewFile("spaced.md", Encoding.UTF8.GetBytes("# spaced"))
+                  Dim main = OpenMain()
+                  OpenFiles(main, md)
+                  IniFileUtil.DelIniSection(Ini(), "MD")
+                  File.WriteAllText(Ini(), File.ReadAllText(Ini()) & vbLf & "[MD]" & vbLf & "FilePath = " & md & ".old" & vbLf, Encoding.Unicode)
+                  CloseMain(main)
+                  Assert.Equal(md, IniFileUtil.GetIniData(Ini(), "MD", "FilePath"))
+                  File.WriteAllText(Ini(), File.ReadAllText(Ini()).Replace("FilePath=", "FilePath = "), Encoding.Unicode)
+                  IniFileUtil.DelIniKey(Ini(), "MD", "FilePath")
+                  Assert.Equal("", IniFileUtil.GetIniData(Ini(), "MD", "FilePath"))
+                  IniFileUtil.DelIniSection(Ini(), "MD")
+                  Clean()
+              End Sub)
+    End Sub
+
+    ' Another instance holds the settings lock past the five seconds closing waits: nothing is saved, and closing ends.
+    <Fact>
+    Public Sub J09_ClosingWhileAnotherHoldsTheSettingsLockEndsWithoutAnError()
+        RunUi(Sub()
+                  Dim main = OpenMain()
+                  Dim held As New Threading.ManualResetEvent(False), release As New Threading.ManualResetEvent(False)
+                  Dim holder As New Threading.Thread(Sub()
+                                                         Using lock As New Threading.Mutex(False, "Global\MyAppIniMutex")
+                                                             lock.WaitOne()
+                                                             held.Set()
+                                                             release.WaitOne()
+                                                             lock.ReleaseMutex()
+                                                         End Using
+                                                     End Sub)
+                  holder.Start()
+                  held.WaitOne()
+                  Try
+                      CallPrivate(main, "Form1_Closing", main, New FormClosingEventArgs(CloseReason.UserClosing, False))
+                  Finally
+                      release.Set()
+                      holder.Join()
+                  End Try
+                  Finish(main)
               End Sub)
     End Sub
 

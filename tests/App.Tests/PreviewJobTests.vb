@@ -100,6 +100,8 @@ Public Class PreviewJobTests
         File.Delete(Path.ChangeExtension(written, ".tmp"))
         Assert.Contains("<title>J08 page</title>", html)
         Assert.Contains(">J08 page</h1>", html)
+        ' A browser has no WebView2 host: the copy button puts the code on the clipboard itself.
+        Assert.Contains("if (!(window.chrome && window.chrome.webview)) navigator.clipboard.writeText(text); else", html)
     End Sub
 
     <Fact>

@@ -146,6 +146,7 @@ Public Class TreeAndDialogJobTests
                      File.WriteAllText(md, "# from shortcut")
                      ShortcutViewManager.AddOrUpdate(main.lvwShortcutView, "docs", dir, "folder", "")
                      ShortcutViewManager.AddOrUpdate(main.lvwShortcutView, "a", md, "file", "")
+                     main.tsbShortcutOpen.PerformClick() ' nothing selected: nothing opens
                      main.lvwShortcutView.Items(0).Selected = True
                      CallPrivate(main.lvwShortcutView, "OnMouseDoubleClick", New MouseEventArgs(MouseButtons.Left, 2, 5, 5, 0))
                      Assert.Equal(dir, main.TreeView1.Nodes(0).Tag)
@@ -228,6 +229,14 @@ Public Class TreeAndDialogJobTests
                      Assert.Equal({"file", "folder"}, lvw.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text))
                      Dim xml = File.ReadAllText(Common1.getShortcutPath())
                      Assert.True(xml.IndexOf("type=""file""") < xml.IndexOf("type=""folder"""))
+                     ' Dropped on itself, on its upper or its lower half, an item stays where it is.
+                     For Each onItself In {lvw.PointToScreen(New Point(lvw.Items(1).Bounds.Left + 5, lvw.Items(1).Bounds.Top + 2)),
+                                           lvw.PointToScreen(New Point(lvw.Items(0).Bounds.Left + 5, lvw.Items(0).Bounds.Bottom - 2))}
+                         Dim dragged As New DataObject(lvw.Items(lvw.InsertionMark.NearestIndex(lvw.PointToClient(onItself))))
+                         CallPrivate(lvw, "OnDragOver", New DragEventArgs(dragged, 0, onItself.X, onItself.Y, DragDropEffects.Move, DragDropEffects.Move))
+                         CallPrivate(lvw, "OnDragDrop", New DragEventArgs(dragged, 0, onItself.X, onItself.Y, DragDropEffects.Move, DragDropEffects.Move))
+                         Assert.Equal({"file", "folder"}, lvw.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text))
+                     Next
                  End Sub)
     End Sub
 
@@ -261,6 +270,9 @@ Public Class TreeAndDialogJobTests
                      Dim dir = TempDir()
                      File.WriteAllText(Common1.getShortcutPath(), $"<Shortcuts version=""1.0""><Item name=""outside"" type=""folder"" path=""{dir}"" /></Shortcuts>")
                      Assert.True(WaitFor(Function() main.lvwShortcutView.Items.Count = 1 AndAlso main.lvwShortcutView.Items(0).Text = "outside"), "the list did not load the xml")
+                     File.WriteAllText(Common1.getShortcutPath(), "<Shortcuts version=""1.0""><Item name=""half")
+                     Pump(2500) ' an unreadable file leaves the list as it was
+                     Assert.Equal("outside", main.lvwShortcutView.Items.Cast(Of ListViewItem).Single().Text)
                      File.Delete(Common1.getShortcutPath())
                      Assert.True(WaitFor(Function() main.lvwShortcutView.Items.Count = 0), "the list did not clear")
                  End Sub)
