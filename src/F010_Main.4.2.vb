@@ -926,14 +926,14 @@ Partial Public Class F010_Main
     End Sub
 
     Private Sub Panel7_Paint(sender As Object, e As PaintEventArgs)
-        'Panel1内の線を描画する
+        'Panel7内の線を描画する
 
 		Dim lineColor As Color = Color.Black
 		' 線の太さ
 		Dim lineWidth As Integer = 2
 
-		' Panel1の枠の線を描画する
-		Dim panelRect As New Rectangle(0, 0, Panel1.Width - 1, Panel1.Height - 1)
+		' Panel7の枠の線を描画する
+		Dim panelRect As New Rectangle(0, 0, Panel7.Width - 1, Panel7.Height - 1)
 		Using pen As New Pen(lineColor, lineWidth)
 			e.Graphics.DrawRectangle(pen, panelRect)
 		End Using
@@ -941,14 +941,14 @@ Partial Public Class F010_Main
 	End Sub
 
     Private Sub MenuStrip1_Paint(sender As Object, e As PaintEventArgs)
-        'Panel1内の線を描画する
+        'MenuStrip1内の線を描画する
 
 		Dim lineColor As Color = Color.Black
 		' 線の太さ
 		Dim lineWidth As Integer = 2
 
-		' Panel1の枠の線を描画する
-		Dim panelRect As New Rectangle(0, 0, Panel1.Width - 1, Panel1.Height - 1)
+		' MenuStrip1の枠の線を描画する
+		Dim panelRect As New Rectangle(0, 0, MenuStrip1.Width - 1, MenuStrip1.Height - 1)
 		Using pen As New Pen(lineColor, lineWidth)
 			e.Graphics.DrawRectangle(pen, panelRect)
 		End Using
