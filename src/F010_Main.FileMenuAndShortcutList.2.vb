@@ -300,7 +300,7 @@ Partial Public Class F010_Main
 
         ' HighlightTheme の反映
         If requiresHighlight Then
-            highLightJsTheme = updatedSettings.HighlightTheme
+            highlightJsThemeUrl = updatedSettings.HighlightTheme
         End If
 
         ' テーマ反映（CSS 含む）

@@ -340,7 +340,7 @@ Partial Public Class F010_Main
         Dim isTableStripeChanged As Boolean = diff.HasFlag(AppSettings.AppSettingsChange.TableStripe)
 
         If isHighlightThemeChanged Then
-            highLightJsTheme = newSettings.HighlightTheme
+            highlightJsThemeUrl = newSettings.HighlightTheme
         End If
 
         ' A theme change takes only the ApplyTheme path. Otherwise a highlight or stripe change

@@ -96,12 +96,12 @@ Partial Public Class F010_Main
     Private Function GetHighlightThemeUrlForOutput(isForBrowser As Boolean) As String
         ' The preview uses the stored theme URL as is; only browser output re-reads the INI
         ' setting.
-        If Not isForBrowser Then Return highLightJsTheme
+        If Not isForBrowser Then Return highlightJsThemeUrl
 
         ' Path.GetFileName drops any folder part of the INI value, so the theme file is always
         ' looked up in the highlight root. The default is vs.min.css.
         Dim fileName As String = Path.GetFileName(IniFileUtil.GetIniData(IniFileUtil.GetIniPath, "HTML", "HighLightJsThemeName", "vs.min.css"))
-        Dim filePath As String = Path.Combine(HighlightJsManager.GetHighlightRootPath, fileName)
+        Dim filePath As String = Path.Combine(HighlightJsManager.GetHighlightThemeRootPath, fileName)
 
         Return GetLocalFileUrl(filePath)
     End Function

@@ -620,7 +620,7 @@ Partial Public Class F010_Main
             AppMessageBox.Show("見つかりませんでした。", APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.None)
             Exit While
         End While
-        F040_AcctiveForm()
+        ActivateF040Form()
     End Sub
 
     Public Sub TextReplace()
@@ -675,7 +675,7 @@ Partial Public Class F010_Main
             AppMessageBox.Show("置換対象が見つかりませんでした。", APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.None)
             Exit While
         End While
-        F040_AcctiveForm()
+        ActivateF040Form()
     End Sub
 
 #End Region

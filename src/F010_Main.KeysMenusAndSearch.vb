@@ -514,7 +514,7 @@ Partial Public Class F010_Main
                     editor.SelectionLength = matchedText.Length
                     editor.ScrollToCaret()
                     editor.Focus()
-                    F040_AcctiveForm()
+                    ActivateF040Form()
                     Exit Sub
                 End If
 
@@ -535,7 +535,7 @@ Partial Public Class F010_Main
 
             AppMessageBox.Show("見つかりませんでした。", APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.None)
 
-            F040_AcctiveForm()
+            ActivateF040Form()
 
         End If
 
@@ -586,7 +586,7 @@ Partial Public Class F010_Main
                         UpdateUndoRedoButtons()
                     End If
 
-                    F040_AcctiveForm()
+                    ActivateF040Form()
                     Exit Sub
                 End If
 
@@ -606,7 +606,7 @@ Partial Public Class F010_Main
 
             AppMessageBox.Show("置換対象が見つかりませんでした。", APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.None)
 
-            F040_AcctiveForm()
+            ActivateF040Form()
 
         End If
 
@@ -722,11 +722,11 @@ Partial Public Class F010_Main
         editor.ScrollToCaret()
         editor.Focus()
 
-        F040_AcctiveForm()
+        ActivateF040Form()
 
     End Sub
 
-    Private Sub F040_AcctiveForm()
+    Private Sub ActivateF040Form()
         For Each tmpForm As Form In Application.OpenForms
             If TypeOf tmpForm Is F040_Search Then
                 Dim childDlg As F040_Search = DirectCast(tmpForm, F040_Search)

@@ -91,7 +91,7 @@ Partial Public Class F010_Main
         End With
 
         With TsbOpen
-            .Image = ImageToolkit.ResizeImageWithAspectRatio(iconDirectry.LargeIcon.ToBitmap, .Image.Size, Drawing2D.InterpolationMode.HighQualityBicubic)
+            .Image = ImageToolkit.ResizeImageWithAspectRatio(iconDirectory.LargeIcon.ToBitmap, .Image.Size, Drawing2D.InterpolationMode.HighQualityBicubic)
             .ToolTipText = "開く"
         End With
 
@@ -294,7 +294,7 @@ Partial Public Class F010_Main
         End With
 
         'ツリーのデータイメージリストにフォルダ画像とファイル画像を追加する。
-        imageList1.Images.Add("folder", ImageToolkit.ResizeImageHighQuality(iconDirectry.LargeIcon.ToBitmap(),
+        imageList1.Images.Add("folder", ImageToolkit.ResizeImageHighQuality(iconDirectory.LargeIcon.ToBitmap(),
                                   New Size(16 * scaleFactor, 16 * scaleFactor),
                                   Drawing2D.InterpolationMode.HighQualityBicubic))
 
@@ -382,13 +382,13 @@ Partial Public Class F010_Main
         End With
 
         ' All four initialisers are awaited before any file is opened below.
-        Await InitializeVarCheckAsync()
+        Await InitializeVersionCheckAsync()
         Await WebSourceHelper.InitializeWebSourcesAsync()
         Await HighlightJsManager.InitializeAsync()
         Await MathJaxManager.InitializeAsync()
 
         'ハイライトのテーマの設定
-        highLightJsTheme = GetValidatedHighlightThemeUrl()
+        highlightJsThemeUrl = GetValidatedHighlightThemeUrl()
 
 
         'コマンドライン引数があればそれを開く。

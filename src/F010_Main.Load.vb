@@ -64,7 +64,7 @@ Partial Public Class F010_Main
             .ToolTipText = "新規作成"
         End With
         With TsbOpen
-            .Image = ImageToolkit.ResizeImageWithAspectRatio(iconDirectry.LargeIcon.ToBitmap(), .Image.Size, InterpolationMode.HighQualityBicubic)
+            .Image = ImageToolkit.ResizeImageWithAspectRatio(iconDirectory.LargeIcon.ToBitmap(), .Image.Size, InterpolationMode.HighQualityBicubic)
             .ToolTipText = "開く"
         End With
         With TsbSave
@@ -233,7 +233,7 @@ Partial Public Class F010_Main
         End With
 
         ' TreeView の設定
-        imageList1.Images.Add("folder", ImageToolkit.ResizeImageHighQuality(iconDirectry.LargeIcon.ToBitmap(), New Size(16 * scaleFactor, 16 * scaleFactor), InterpolationMode.HighQualityBicubic))
+        imageList1.Images.Add("folder", ImageToolkit.ResizeImageHighQuality(iconDirectory.LargeIcon.ToBitmap(), New Size(16 * scaleFactor, 16 * scaleFactor), InterpolationMode.HighQualityBicubic))
         imageList1.Images.Add("file", ImageToolkit.ResizeImageHighQuality(My.Resources.Logo, New Size(16 * scaleFactor, 16 * scaleFactor), InterpolationMode.HighQualityBicubic))
         imageList1.ImageSize = New Size(16 * scaleFactor, 16 * scaleFactor)
         TreeView1.HideSelection = False
@@ -288,12 +288,12 @@ Partial Public Class F010_Main
         End With
 
         ' 非同期処理
-        Await InitializeVarCheckAsync()
+        Await InitializeVersionCheckAsync()
         Await WebSourceHelper.InitializeWebSourcesAsync()
         Await HighlightJsManager.InitializeAsync()
         Await MathJaxManager.InitializeAsync(Nothing)
 
-        highLightJsTheme = GetValidatedHighlightThemeUrl()
+        highlightJsThemeUrl = GetValidatedHighlightThemeUrl()
 
         ' 履歴をロード
         If cmdLine.Length > 1 Then

@@ -55,7 +55,7 @@ Partial Public Class F010_Main
             ' スクリプト(highlight.js)の格納フォルダを仮想ホスト名に設定する
             WebView21.CoreWebView2.SetVirtualHostNameToFolderMapping(HighlightJsManager.GetScriptVirtualHostName(), HighlightJsManager.GetHighlightScriptRootPath(), CoreWebView2HostResourceAccessKind.Allow)
             ' スタイル(Style.css)の格納フォルダを仮想ホスト名に設定する
-            WebView21.CoreWebView2.SetVirtualHostNameToFolderMapping(HighlightJsManager.GetThemeVirtualHostName(), HighlightJsManager.GetHighlightRootPath(), CoreWebView2HostResourceAccessKind.Allow)
+            WebView21.CoreWebView2.SetVirtualHostNameToFolderMapping(HighlightJsManager.GetThemeVirtualHostName(), HighlightJsManager.GetHighlightThemeRootPath(), CoreWebView2HostResourceAccessKind.Allow)
             ' LaTeX描画用スクリプト(MathJax)の格納フォルダを仮想ホスト名に設定する
             WebView21.CoreWebView2.SetVirtualHostNameToFolderMapping(MathJaxManager.GetVirtualHostName(), MathJaxManager.GetRootPath(), CoreWebView2HostResourceAccessKind.Allow)
 
@@ -150,18 +150,18 @@ $"
     End Sub
 
     ' 自動バージョンチェックを行う
-    Private Async Function InitializeVarCheckAsync() As Task
+    Private Async Function InitializeVersionCheckAsync() As Task
         Try
             ' A missing key defaults to "1", so the check runs unless it is explicitly set to "0".
             If IniFileUtil.GetIniData(IniFileUtil.GetIniPath(), "VersionCheck", "AutoCheck", "1") = "0" Then Exit Function
 
-            Dim instanceId As Boolean
-            ' A Global\ named mutex, requested with initial ownership. instanceId is False when
+            Dim createdNew As Boolean
+            ' A Global\ named mutex, requested with initial ownership. createdNew is False when
             ' another process already owns it.
-            Dim mutex As New Threading.Mutex(True, "Global\App_UpdateCheckMutex", instanceId)
+            Dim mutex As New Threading.Mutex(True, "Global\App_UpdateCheckMutex", createdNew)
             Using mutex
                 ' 同時実行を1つに制限する
-                If Not instanceId Then
+                If Not createdNew Then
                     Exit Function
                 End If
 
@@ -169,11 +169,11 @@ $"
                 ' the mutex is not left owned by this thread until it ends.
                 Try
                     If UpdateHelper.IsVersionCheckDue(UpdateHelper.GetUpdateCycle()) Then
-                        Dim newVersionExists As Boolean = Await CheckVectorUpdateAsync()
+                        Dim checkCompleted As Boolean = Await CheckVectorUpdateAsync()
                         ' CheckVectorUpdateAsync returns True whenever a version was read and parsed,
                         ' newer or not. The timestamp is therefore stored after any completed check,
                         ' and read or parse failures leave it unchanged so the next start retries.
-                        If newVersionExists Then
+                        If checkCompleted Then
                             ' バージョン確認が完了した場合に確認日時を記録
                             Try
                                 IniFileUtil.SetIniData(IniFileUtil.GetIniPath(), "VersionCheck", "LastCheckedAt", Now.ToString("yyyy/MM/dd HH:mm:ss"))

@@ -59,7 +59,7 @@ Partial Public Class F010_Main
                  CoreWebView2HostResourceAccessKind.Allow)
             WebView21.CoreWebView2.SetVirtualHostNameToFolderMapping(
             HighlightJsManager.GetThemeVirtualHostName(),
-                HighlightJsManager.GetHighlightRootPath(),
+                HighlightJsManager.GetHighlightThemeRootPath(),
                 CoreWebView2HostResourceAccessKind.Allow)
             '  MathJax
             WebView21.CoreWebView2.SetVirtualHostNameToFolderMapping(

@@ -152,10 +152,10 @@ Partial Public Class F010_Main
 
             ' The message box and tb.Focus take the focus; this brings the search form back to the
             ' front.
-            F040_AcctiveForm()
+            ActivateF040Form()
         End If
     End Sub
-    Private Sub F040_AcctiveForm()
+    Private Sub ActivateF040Form()
         For Each frm As Form In Application.OpenForms
             If TypeOf frm Is F040_Search Then
                 With DirectCast(frm, F040_Search)
@@ -517,7 +517,7 @@ Partial Public Class F010_Main
     ''' Varチェック
     ''' </summary>
     ''' <returns></returns>
-    Private Async Function InitializeVarCheckAsync() As Task
+    Private Async Function InitializeVersionCheckAsync() As Task
         Await CheckVectorUpdateAsync()
     End Function
 

@@ -267,7 +267,7 @@ Partial Public Class F010_Main
         Dim themeFile = System.IO.Path.GetFileName(configuredTheme)
         If String.IsNullOrWhiteSpace(themeFile) Then themeFile = "vs.min.css"
 
-        Dim themeDir = HighlightJsManager.GetHighlightRootPath()
+        Dim themeDir = HighlightJsManager.GetHighlightThemeRootPath()
         Dim themePath = System.IO.Path.Combine(themeDir, themeFile)
 
         If Not System.IO.File.Exists(themePath) Then

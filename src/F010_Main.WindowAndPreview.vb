@@ -63,7 +63,7 @@ Partial Public Class F010_Main
         Dim themeFileName = System.IO.Path.GetFileName(configured)
         If String.IsNullOrWhiteSpace(themeFileName) Then themeFileName = "vs.min.css"
 
-        Dim rootPath = HighlightJsManager.GetHighlightRootPath()
+        Dim rootPath = HighlightJsManager.GetHighlightThemeRootPath()
         Dim fullPath = System.IO.Path.Combine(rootPath, themeFileName)
 
         ' A missing theme file falls back to "vs.min.css", and this fallback is not checked for

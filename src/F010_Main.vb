@@ -185,7 +185,7 @@ Partial Public Class F010_Main
     Private iconExclamation As New ExtractIconEx("%SystemRoot%\System32\shell32.dll", 277)
     Private iconSettingsWindow As New ExtractIconEx("%SystemRoot%\System32\shell32.dll", 212)
     Private iconSettings As New ExtractIconEx("%SystemRoot%\System32\shell32.dll", 314)
-    Private iconDirectry As New ExtractIconEx("%SystemRoot%\System32\shell32.dll", 3)
+    Private iconDirectory As New ExtractIconEx("%SystemRoot%\System32\shell32.dll", 3)
     Private iconNewDoc As New ExtractIconEx("%SystemRoot%\System32\shell32.dll", 0)
     Private iconPrinter As New ExtractIconEx("%SystemRoot%\System32\shell32.dll", 225)
     Private iconOpen As New ExtractIconEx("%SystemRoot%\System32\shell32.dll", 294)
@@ -222,7 +222,7 @@ Partial Public Class F010_Main
     Private scrollTimer As System.Windows.Forms.Timer ' スクロールタイマー
     Private treePath As String = ""                   ' 本来のcurrentmdDirectory（ツリービューの状態を復元の際に一時的に退避）
 
-    Private highLightJsTheme As String                ' highlight.jsのテーマ
+    Private highlightJsThemeUrl As String             ' highlight.jsのテーマ
     ''' <summary>
     ''' The ini value is a string that is converted to the flag enum when the form is constructed.
     ''' It has to hold a number such as "1", because text that cannot convert throws before the form

@@ -53,7 +53,7 @@ Public Class F020_Setting
             cmbHighlightTheme.Items.Add(t.Name)
         Next
         ' インストール済みのテーマファイルも候補に加える
-        Dim cssDir = HighlightJsManager.GetHighlightRootPath()
+        Dim cssDir = HighlightJsManager.GetHighlightThemeRootPath()
         If Directory.Exists(cssDir) Then
             For Each f In Directory.GetFiles(cssDir, "*.css")
                 If Not cmbHighlightTheme.Items.Contains(Path.GetFileName(f)) Then cmbHighlightTheme.Items.Add(Path.GetFileName(f))

@@ -6,13 +6,13 @@ Module HighlightJsHelper
     'Highlightjsのバージョン/v11.7.0/styles/ghcolors.min.css
     'Highlightjsのバージョン/v11.7.0/highlight.min.js
     'Highlightjsのバージョン/v11.7.0/languages/plaintext.min.js
-    Private _highlightJsBaseUrl1 As String = Nothing
-    Private _highlightJsBaseUrl2 As String = Nothing
+    Private _themeBaseUrl As String = Nothing
+    Private _scriptBaseUrl As String = Nothing
     Public Function GetHighlightJsThemeUrl(ByVal themeName As String) As String
         ' The style base is kept for the whole process, so only the first call in a run reads the
         ' settings file or the network. Later calls just append themeName.
-        If _highlightJsBaseUrl1 IsNot Nothing Then
-            Return _highlightJsBaseUrl1 & themeName
+        If _themeBaseUrl IsNot Nothing Then
+            Return _themeBaseUrl & themeName
         End If
 
         Dim hljsDate As String = IniFileUtil.GetIniData(IniFileUtil.GetIniPath(), "HTML", "HighLightJsTheme.Date", "")
@@ -22,8 +22,8 @@ Module HighlightJsHelper
         ' The saved base is reused only if it was written today (yyyyMMdd string match) and is not
         ' empty. Otherwise a fresh lookup is made.
         If hljsDate = nowDate AndAlso Not String.IsNullOrEmpty(hljsURL) Then
-            _highlightJsBaseUrl1 = hljsURL
-            Return _highlightJsBaseUrl1 & themeName
+            _themeBaseUrl = hljsURL
+            Return _themeBaseUrl & themeName
         End If
 
         Dim hljsVersion As String = GetLatestHighlightJsVersionSync()
@@ -32,26 +32,26 @@ Module HighlightJsHelper
             hljsVersion = "11.7.0"
         End If
 
-        _highlightJsBaseUrl1 = $"https://cdnjs.cloudflare.com/ajax/libs/highlight.js/{hljsVersion}/styles/"
+        _themeBaseUrl = $"https://cdnjs.cloudflare.com/ajax/libs/highlight.js/{hljsVersion}/styles/"
 
         ' Saving the date with the base lets later runs on the same day skip the network lookup.
         IniFileUtil.SetIniData(IniFileUtil.GetIniPath(), "HTML", "HighLightJsTheme.Date", nowDate)
-        IniFileUtil.SetIniData(IniFileUtil.GetIniPath(), "HTML", "HighLightJsTheme.URL", _highlightJsBaseUrl1)
+        IniFileUtil.SetIniData(IniFileUtil.GetIniPath(), "HTML", "HighLightJsTheme.URL", _themeBaseUrl)
 
-        Return _highlightJsBaseUrl1 & themeName
+        Return _themeBaseUrl & themeName
     End Function
     Public Function GetHighlightJsScriptUrl(ByVal relativePath As String) As String
         ' This base is never saved to the settings file, so each run makes its own lookup. It may
         ' get a different version than the style base.
-        If _highlightJsBaseUrl2 Is Nothing Then
+        If _scriptBaseUrl Is Nothing Then
             'バージョンの取得に失敗した場合は11.7.0を使用
             Dim hljsVersion As String = GetLatestHighlightJsVersionSync()
             If String.IsNullOrEmpty(hljsVersion) Then
                 hljsVersion = "11.7.0"
             End If
-            _highlightJsBaseUrl2 = $"https://cdnjs.cloudflare.com/ajax/libs/highlight.js/{hljsVersion}/"
+            _scriptBaseUrl = $"https://cdnjs.cloudflare.com/ajax/libs/highlight.js/{hljsVersion}/"
         End If
-        Return _highlightJsBaseUrl2 & relativePath
+        Return _scriptBaseUrl & relativePath
     End Function
     Private Function GetLatestHighlightJsVersionSync() As String
         Using client As New HttpClient()

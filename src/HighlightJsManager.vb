@@ -41,14 +41,14 @@ Public Module HighlightJsManager
     End Function
 
     Private Function GetBasePath() As String
-        Dim LIniPath As String = IniFileUtil.GetIniPath()
-        If String.IsNullOrEmpty(LIniPath) Then
+        Dim iniPath As String = IniFileUtil.GetIniPath()
+        If String.IsNullOrEmpty(iniPath) Then
             Return ""
         End If
-        Return Path.GetDirectoryName(LIniPath)
+        Return Path.GetDirectoryName(iniPath)
     End Function
 
-    Public Function GetHighlightRootPath() As String
+    Public Function GetHighlightThemeRootPath() As String
         Return Path.Combine(GetBasePath(), "css", "HighlightThemes")
     End Function
 
@@ -76,7 +76,7 @@ Public Module HighlightJsManager
     End Function
 
     Public Sub EnsureDirectories()
-        Directory.CreateDirectory(GetHighlightRootPath())
+        Directory.CreateDirectory(GetHighlightThemeRootPath())
         Directory.CreateDirectory(GetHighlightScriptRootPath())
         Directory.CreateDirectory(Path.Combine(GetHighlightScriptRootPath(), "languages"))
     End Sub
@@ -87,7 +87,7 @@ Public Module HighlightJsManager
             If Not File.Exists(Path.Combine(GetHighlightScriptRootPath(), fileName)) Then Return False
         Next
         For Each themeFile As String In ThemeFiles
-            If Not File.Exists(Path.Combine(GetHighlightRootPath(), themeFile)) Then Return False
+            If Not File.Exists(Path.Combine(GetHighlightThemeRootPath(), themeFile)) Then Return False
         Next
         Return True
     End Function
@@ -285,7 +285,7 @@ Public Module HighlightJsManager
 
     Private Sub ReplaceInstalledFiles(tempRoot As String)
         Dim scriptRoot As String = GetHighlightScriptRootPath()
-        Dim themeRoot As String = GetHighlightRootPath()
+        Dim themeRoot As String = GetHighlightThemeRootPath()
 
         Directory.CreateDirectory(scriptRoot)
         Directory.CreateDirectory(themeRoot)
@@ -358,7 +358,7 @@ Public Module HighlightJsManager
 
         For Each themeFile As String In ThemeFiles
             Dim localPath As String =
-            Path.Combine(GetHighlightRootPath(), themeFile)
+            Path.Combine(GetHighlightThemeRootPath(), themeFile)
 
             If IsValidLocalFile(localPath) Then
                 Continue For

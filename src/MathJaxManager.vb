@@ -31,7 +31,7 @@ Public Module MathJaxManager
         Path.Combine("output", "chtml", "fonts", "woff-v2", "MathJax_Size4-Regular.woff")
     }
 
-    Private ReadOnly HttpClient1 As HttpClient = CreateHttpClient()
+    Private ReadOnly DownloadClient As HttpClient = CreateHttpClient()
 
     Public Function GetVirtualHostName() As String
 
@@ -279,7 +279,7 @@ Public Module MathJaxManager
             Try
 
                 Using response As HttpResponseMessage =
-                        Await HttpClient1.GetAsync(
+                        Await DownloadClient.GetAsync(
                             url,
                             HttpCompletionOption.ResponseHeadersRead,
                             cancellationToken
@@ -336,7 +336,7 @@ Public Module MathJaxManager
                 End If
 
                 Using response As HttpResponseMessage =
-                        Await HttpClient1.GetAsync(
+                        Await DownloadClient.GetAsync(
                             url,
                             HttpCompletionOption.ResponseHeadersRead,
                             cancellationToken

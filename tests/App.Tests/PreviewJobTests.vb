@@ -292,7 +292,7 @@ Public Class PreviewJobTests
         Dim root = MathJaxManager.GetRootPath()
         Dim saved = root & ".saved"
         If Directory.Exists(root) Then Directory.Move(root, saved)
-        Dim client = GetType(MathJaxManager).GetField("HttpClient1", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim client = GetType(MathJaxManager).GetField("DownloadClient", BindingFlags.NonPublic Or BindingFlags.Static)
         Dim original = client.GetValue(Nothing)
         Try
             client.SetValue(Nothing, New HttpClient(New PackageServer(package, "sha512-" & Convert.ToBase64String(New Byte(63) {}))))
