@@ -323,8 +323,8 @@ Partial Public Class F010_Main
 
     Public Sub LoadIniData()
         ' The selection is saved here and restored after the editor settings are reapplied.
-        Dim s = txtEditor.SelectionStart
-        Dim ss = txtEditor.SelectionLength
+        Dim selStart = txtEditor.SelectionStart
+        Dim selLength = txtEditor.SelectionLength
 
         AppThemeUtil.ReadThemeFromIni()
         Dim newSettings = New AppSettings With {
@@ -383,7 +383,7 @@ Partial Public Class F010_Main
             .SelectionUnderlineColor = Drawing.ColorTranslator.FromHtml(underBarColor)
         End With
 
-        txtEditor.Select(s, ss)
+        txtEditor.Select(selStart, selLength)
 
         'Editor のフォント情報読み込み
         RestoreEditorFontName(txtEditor)

@@ -146,16 +146,16 @@ Partial Public Class F010_Main
             "EndFragment:{1}" & vbCrLf
 
         ' The fragment markers tell the paste target which part of the document was copied.
-        Dim preAlgin As String = "<html><body><!--StartFragment-->"
-        Dim postAlgin As String = "<!--EndFragment--></body></html>"
+        Dim htmlPrefix As String = "<html><body><!--StartFragment-->"
+        Dim htmlSuffix As String = "<!--EndFragment--></body></html>"
 
-        Dim html As String = preAlgin & htmlFragment & postAlgin
+        Dim html As String = htmlPrefix & htmlFragment & htmlSuffix
 
         Dim startHtml As Integer = String.Format(htmlHeader, "00000000", "00000000").Length
         ' The fragment start is just past the start marker, and the fragment end is at the start
         ' of the end marker. Offsets count from the start of the header, in UTF-8 bytes.
         Dim startFragment As Integer = startHtml + html.IndexOf("<!--StartFragment-->") + "<!--StartFragment-->".Length
-        Dim endFragment As Integer = startHtml + System.Text.Encoding.UTF8.GetByteCount(preAlgin & htmlFragment)
+        Dim endFragment As Integer = startHtml + System.Text.Encoding.UTF8.GetByteCount(htmlPrefix & htmlFragment)
         Dim endHtml As Integer = startHtml + System.Text.Encoding.UTF8.GetByteCount(html)
 
         Return String.Format(htmlHeader, endHtml.ToString("D8"), endFragment.ToString("D8")) & html

@@ -138,9 +138,9 @@ Partial Public Class F010_Main
 
         sb.AppendLine("<!DOCTYPE html>")
         ' HTML テーマ（ライト/ダーク）の適用
-        Dim currentTheme As String = GetEffectiveHtmlThemeName()
+        Dim htmlThemeName As String = GetEffectiveHtmlThemeName()
         ' data-theme selects the dark variable block below; lang is fixed to ja.
-        Dim htmlTag As String = $"<html lang=""ja"" data-theme=""{currentTheme}"">"
+        Dim htmlTag As String = $"<html lang=""ja"" data-theme=""{htmlThemeName}"">"
         sb.AppendLine(htmlTag)
 
         sb.AppendLine("  <head>")

@@ -444,7 +444,7 @@ Partial Public Class F010_Main
         OpenF040Form(1)
     End Sub
 
-    Private Sub OpenF040Form(iSelectedTag As Integer)
+    Private Sub OpenF040Form(iSelectedTabIndex As Integer)
         ' Only one search form is kept. An open one is closed and its position is reused. A form
         ' that sat exactly at (0,0) equals Point.Empty and is centered again.
         Dim p As Point = Point.Empty
@@ -458,7 +458,7 @@ Partial Public Class F010_Main
         Dim searchForm As New F040_Search(Me)
         With searchForm
             .Owner = Me
-            .tabSearch.SelectedIndex = iSelectedTag
+            .tabSearch.SelectedIndex = iSelectedTabIndex
             .ShowInTaskbar = False
             If p = Point.Empty Then
                 .StartPosition = FormStartPosition.CenterParent

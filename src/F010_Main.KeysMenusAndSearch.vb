@@ -111,9 +111,9 @@ Partial Public Class F010_Main
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, keyData As System.Windows.Forms.Keys) As Boolean
 
-        Dim strFullPath As String()
+        Dim textInputTypeNames As String()
 
-        strFullPath = New String() {
+        textInputTypeNames = New String() {
             GetType(System.Windows.Forms.TextBox).FullName,
             GetType(System.Windows.Forms.RichTextBox).FullName,
             GetType(System.Windows.Forms.MaskedTextBox).FullName,
@@ -126,7 +126,7 @@ Partial Public Class F010_Main
         ' controls fall through to normal focus movement.
         If keyData = Keys.Tab Then
             ' Tab を検知した場合の処理
-            If strFullPath.Contains(Me.ActiveControl?.GetType()?.FullName, StringComparer.Ordinal) = False Then
+            If textInputTypeNames.Contains(Me.ActiveControl?.GetType()?.FullName, StringComparer.Ordinal) = False Then
             Else
 
                 If TypeOf Me.ActiveControl Is TextBoxBase Then
@@ -224,20 +224,20 @@ Partial Public Class F010_Main
 
     Private Function LoadTreeViewEx(iPath As String)
 
-        Dim isMove As Boolean
+        Dim canMoveUp As Boolean
 
         '  移動(上に)
-        isMove = False
+        canMoveUp = False
         Dim ret As Boolean = TreeViewExpander.LoadTreeView(TreeView1, iPath)
         If ret Then
             ' Moving up is allowed only after a successful load whose root node is not a drive
             ' root.
             If TreeView1.Nodes.Count > 0 AndAlso FileSystemUtils.IsDriveRoot(TreeView1.Nodes(0).Tag) = False Then
                 'ドライブルートではない
-                isMove = True
+                canMoveUp = True
             End If
         End If
-        tsbMoveUp.Enabled = isMove
+        tsbMoveUp.Enabled = canMoveUp
 
         ' The watcher and scroll position are set up even when loading failed.
         TreeViewExpander.InitTreeViewWithWatcher(TreeView1, iPath)
@@ -329,7 +329,7 @@ Partial Public Class F010_Main
         OpenF040Form(1)
     End Sub
 
-    Private Sub OpenF040Form(iSelectedTag As Integer)
+    Private Sub OpenF040Form(iSelectedTabIndex As Integer)
         ' Only one search form is kept. An open one is closed and its position is reused. A form
         ' that sat exactly at (0,0) equals Point.Empty and is centered again.
         Dim p As Point = Point.Empty
@@ -343,7 +343,7 @@ Partial Public Class F010_Main
         Dim searchForm As New F040_Search(Me)
         With searchForm
             .Owner = Me
-            .tabSearch.SelectedIndex = iSelectedTag
+            .tabSearch.SelectedIndex = iSelectedTabIndex
             .ShowInTaskbar = False
             If p = Point.Empty Then
                 .StartPosition = FormStartPosition.CenterParent
@@ -629,8 +629,8 @@ Partial Public Class F010_Main
         Dim targetLength As Integer = srcText.Length
         ' Bit 4 limits Replace All to the selection, but only when something is selected.
         ' Otherwise the whole text is used.
-        Dim searchRange As Boolean = (SearchOptions And 4) <> 0 AndAlso selLength > 0
-        If searchRange Then
+        Dim restrictToSelection As Boolean = (SearchOptions And 4) <> 0 AndAlso selLength > 0
+        If restrictToSelection Then
             targetStart = selStart
             targetLength = selLength
         End If
@@ -694,7 +694,7 @@ Partial Public Class F010_Main
         editor.Text = resultText
 
         If replaceCount > 0 Then
-            If searchRange Then
+            If restrictToSelection Then
                 '  範囲指定していた場合、範囲は終端までとみなし、範囲を更新する
                 editor.SelectionStart = targetStart
                 ' The selection is stretched over the rewritten range. For example, a 50-char
@@ -796,13 +796,13 @@ Partial Public Class F010_Main
     End Sub
 
     Private Sub RestoreEditorFontName(tb As TextBox)
-        Dim fontSizeString As String = IniFileUtil.GetIniData(
+        Dim fontName As String = IniFileUtil.GetIniData(
             IniFileUtil.GetIniPath(),
             "Editor",
             "Font.Name",
             tb.Font.Name
         )
-        tb.Font = New Font(fontSizeString, tb.Font.Size, tb.Font.Style)
+        tb.Font = New Font(fontName, tb.Font.Size, tb.Font.Style)
     End Sub
 
     Public Sub ToastMsgbox(msg As String)

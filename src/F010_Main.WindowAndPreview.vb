@@ -111,7 +111,7 @@ Partial Public Class F010_Main
         ' FileSystemWatcher raises this event off the UI thread. Each attempt waits 100 ms and
         ' loads through Invoke, for at most 10 tries (about 1 second). If every try fails, the
         ' list is left unchanged and no error is shown.
-        For iz As Integer = 1 To 10 ' エラーなら再読込
+        For attempt As Integer = 1 To 10 ' エラーなら再読込
             Try
                 Threading.Thread.Sleep(100)
                 Me.Invoke(Sub()
@@ -289,12 +289,12 @@ Partial Public Class F010_Main
 
     Private Sub UpdateHtml()
         ' HTML生成
-        Dim striCurrentMdFileinLoop As String = ""
+        Dim fileTitle As String = ""
         If currentMdFile.Length > 0 Then
-            striCurrentMdFileinLoop = Path.GetFileNameWithoutExtension(currentMdFile)
+            fileTitle = Path.GetFileNameWithoutExtension(currentMdFile)
         End If
 
-        MdToHtml(txtEditor.Text, striCurrentMdFileinLoop)
+        MdToHtml(txtEditor.Text, fileTitle)
         ' Only a truly empty editor disables the buttons, so whitespace-only text still enables
         ' them.
         If txtEditor.Text = "" Then

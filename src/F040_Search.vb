@@ -83,28 +83,28 @@ Public Class F040_Search
         ' after the action, e.g. match case plus close gives 1073741825. Selection only is never
         ' stored. The watcher is stopped first so that this INI write does not trigger a theme
         ' reload.
-        Dim setStr As Long = 0
+        Dim savedOptions As Long = 0
 
         ' INIファイルの監視を停止
         StopIniWatcher()
 
         ' 大文字小文字の区別
         If chkOption1.Checked Then
-            setStr = setStr Or 1
+            savedOptions = savedOptions Or 1
         End If
         ' 正規表現
         If chkOption2.Checked Then
-            setStr = setStr Or 2
+            savedOptions = savedOptions Or 2
         End If
         ' 検索、置換後当画面を閉じる
         If chkOption30.Checked Then
-            setStr = setStr Or 1073741824
+            savedOptions = savedOptions Or 1073741824
         End If
 
         ' INI更新
         Try
             ' 検索系の設定を基本ファイルへ保存する
-            IniFileUtil.SetIniData(IniFileUtil.GetIniPath(), "Search", "Options1", setStr.ToString)
+            IniFileUtil.SetIniData(IniFileUtil.GetIniPath(), "Search", "Options1", savedOptions.ToString)
             ' 履歴保存
             SaveHistory()
         Catch ex As Exception

@@ -376,13 +376,13 @@ Public Module HighlightJsManager
 
     End Function
 
-    Private Function IsValidLocalFile(path1 As String) As Boolean
+    Private Function IsValidLocalFile(filePath As String) As Boolean
         Try
-            If Not File.Exists(path1) Then
+            If Not File.Exists(filePath) Then
                 Return False
             End If
 
-            Dim info As New FileInfo(path1)
+            Dim info As New FileInfo(filePath)
 
             Return info.Length > 0
         Catch ex As Exception

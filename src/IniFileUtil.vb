@@ -490,12 +490,12 @@ Friend Module IniFileUtil
         ' INIファイルのパス取得済みならそれを使う
         If String.IsNullOrEmpty(strIniPath) Then
             Dim appData As String = Environment.GetEnvironmentVariable("AppData")
-            Dim coName As String = My.Application.Info.AssemblyName
+            Dim appName As String = My.Application.Info.AssemblyName
             Dim subName As String = "" ' サブフォルダ名は使用しない
 
             ' 新しいパス
-            strIniPath = Path.Combine(appData, "AlvaLia", coName)
-            Dim oldDir As String = Path.Combine(appData, coName)
+            strIniPath = Path.Combine(appData, "AlvaLia", appName)
+            Dim oldDir As String = Path.Combine(appData, appName)
 
             ' 旧パスが存在し、新しいパスが存在しない場合にファイルを移動
             If Not Directory.Exists(strIniPath) AndAlso Directory.Exists(oldDir) Then
@@ -523,7 +523,7 @@ Friend Module IniFileUtil
                 End If
             End If
 
-            strIniPath = Path.Combine(strIniPath, coName & ".ini")
+            strIniPath = Path.Combine(strIniPath, appName & ".ini")
             ' This runs once per process, because strIniPath is cached after the first call.
             RemoveLeadingBlankLine(strIniPath)
 

@@ -562,11 +562,11 @@ Public Module MathJaxManager
     ''' <summary>
     ''' An empty file counts as missing, so a truncated copy fails validation.
     ''' </summary>
-    Private Function IsValidFile(path1 As String) As Boolean
+    Private Function IsValidFile(filePath As String) As Boolean
 
         Try
-            Return File.Exists(path1) AndAlso
-                   New FileInfo(path1).Length > 0
+            Return File.Exists(filePath) AndAlso
+                   New FileInfo(filePath).Length > 0
         Catch
 
             Return False
@@ -575,11 +575,11 @@ Public Module MathJaxManager
 
     End Function
 
-    Private Sub TryDeleteDirectory(path1 As String)
+    Private Sub TryDeleteDirectory(directoryPath As String)
 
         Try
-            If Directory.Exists(path1) Then
-                Directory.Delete(path1, True)
+            If Directory.Exists(directoryPath) Then
+                Directory.Delete(directoryPath, True)
             End If
         Catch ex As Exception
 

@@ -41,17 +41,17 @@ Public Class MonospaceFontDetectorGlyph
         Dim map = glyph.CharacterToGlyphMap
         ' Ten narrow and ten wide letters give equal totals only when "i" and "W" advance alike. A
         ' font lacking あ is rejected.
-        Const w1 = "iiiiiiiiiiあああああ" ' あは日本語の等幅を強調するため
-        Const w2 = "WWWWWWWWWWあああああ"
+        Const narrowSample = "iiiiiiiiiiあああああ" ' あは日本語の等幅を強調するため
+        Const wideSample = "WWWWWWWWWWあああああ"
 
-        Dim a_str = GetStringAdvanceWidth(glyph, map, w1)
-        Dim m_str = GetStringAdvanceWidth(glyph, map, w2)
-        If a_str Is Nothing OrElse m_str Is Nothing Then
+        Dim narrowWidth = GetStringAdvanceWidth(glyph, map, narrowSample)
+        Dim wideWidth = GetStringAdvanceWidth(glyph, map, wideSample)
+        If narrowWidth Is Nothing OrElse wideWidth Is Nothing Then
             Return False
         Else
             ' Advance widths are fractions of the em size, so a tiny tolerance absorbs
             ' floating-point rounding.
-            Return Math.Abs(a_str.Value - m_str.Value) < 0.000001
+            Return Math.Abs(narrowWidth.Value - wideWidth.Value) < 0.000001
         End If
     End Function
 

@@ -484,9 +484,9 @@ Public Class PasteAwareTextBox
         ' it was instead of where the text reset leaves it.
         ' Where user32 is missing (Mono on Linux) the position stays 0 and only the scroll
         ' restore is lost.
-        Dim v As Integer = 0
+        Dim scrollPos As Integer = 0
         Try
-            v = GetScrollPos(Me.Handle, SB_VERT)
+            scrollPos = GetScrollPos(Me.Handle, SB_VERT)
         Catch ex As Exception
         End Try
 
@@ -500,10 +500,10 @@ Public Class PasteAwareTextBox
         Me.SelectionLength = Math.Min(before.SelectionLength, Math.Max(0, Me.TextLength - Me.SelectionStart))
 
         Try
-            SetScrollPos(Me.Handle, SB_VERT, v, True)
+            SetScrollPos(Me.Handle, SB_VERT, scrollPos, True)
             ' wParam carries SB_THUMBPOSITION in the low word and the position in the high word.
-            ' For v = 30 that is 4 Or (30 << 16) = &H1E0004.
-            SendMessage(Me.Handle, WM_VSCROLL, New IntPtr(SB_THUMBPOSITION Or (v << 16)), IntPtr.Zero)
+            ' For scrollPos = 30 that is 4 Or (30 << 16) = &H1E0004.
+            SendMessage(Me.Handle, WM_VSCROLL, New IntPtr(SB_THUMBPOSITION Or (scrollPos << 16)), IntPtr.Zero)
         Catch ex As Exception
             ' Ignore scroll errors
         End Try
@@ -549,9 +549,9 @@ Public Class PasteAwareTextBox
 
         ' Where user32 is missing (Mono on Linux) the position stays 0 and only the scroll
         ' restore is lost.
-        Dim v As Integer = 0
+        Dim scrollPos As Integer = 0
         Try
-            v = GetScrollPos(Me.Handle, SB_VERT)
+            scrollPos = GetScrollPos(Me.Handle, SB_VERT)
         Catch ex As Exception
         End Try
 
@@ -560,8 +560,8 @@ Public Class PasteAwareTextBox
         Me.SelectionLength = Math.Min(after.SelectionLength, Math.Max(0, Me.TextLength - Me.SelectionStart))
 
         Try
-            SetScrollPos(Me.Handle, SB_VERT, v, True)
-            SendMessage(Me.Handle, WM_VSCROLL, New IntPtr(SB_THUMBPOSITION Or (v << 16)), IntPtr.Zero)
+            SetScrollPos(Me.Handle, SB_VERT, scrollPos, True)
+            SendMessage(Me.Handle, WM_VSCROLL, New IntPtr(SB_THUMBPOSITION Or (scrollPos << 16)), IntPtr.Zero)
         Catch
         End Try
 
@@ -871,12 +871,12 @@ Public Class PasteAwareTextBox
 
         ' Decide line for caret
         If len > 0 Then
-            Dim selEnd As Integer = Math.Min(len, Math.Max(0, Me.TextLength - startIdx))
-            If selEnd <= 0 Then
+            Dim selLength As Integer = Math.Min(len, Math.Max(0, Me.TextLength - startIdx))
+            If selLength <= 0 Then
                 selectionUnderline.Visible = False
                 Exit Sub
             End If
-            Dim selSegment As String = Me.Text.Substring(startIdx, selEnd)
+            Dim selSegment As String = Me.Text.Substring(startIdx, selLength)
             ' If selection spans multiple lines, don't show underline
             If selSegment.Contains(Convert.ToChar(13)) OrElse selSegment.Contains(Convert.ToChar(10)) Then
                 selectionUnderline.Visible = False

@@ -202,8 +202,8 @@ Public Class ShellLinkHelper
     ''' Startup folder.
     ''' </summary>
     Public Shared Sub RegisterToStartup(shortcutName As String, options As ShortcutOptions)
-        Dim returnpath As String = System.IO.Path.Combine(GetStartupFolderPath(), shortcutName & ".lnk")
-        CreateShortcut(returnpath, options)
+        Dim fullPath As String = System.IO.Path.Combine(GetStartupFolderPath(), shortcutName & ".lnk")
+        CreateShortcut(fullPath, options)
     End Sub
 
     ''' <summary>

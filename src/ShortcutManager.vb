@@ -66,11 +66,11 @@ Public Class ShortcutManager
         root.SetAttribute("version", XmlVersion)
         doc.AppendChild(root)
 
-        For Each shortcutitem In Items
+        For Each item In Items
             Dim itemElement As XmlElement = doc.CreateElement("Item")
-            itemElement.SetAttribute("name", shortcutitem.Name)
-            itemElement.SetAttribute("type", shortcutitem.Type)
-            itemElement.SetAttribute("path", shortcutitem.Path)
+            itemElement.SetAttribute("name", item.Name)
+            itemElement.SetAttribute("type", item.Type)
+            itemElement.SetAttribute("path", item.Path)
             root.AppendChild(itemElement)
         Next
 

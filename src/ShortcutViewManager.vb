@@ -12,10 +12,10 @@ Public Class ShortcutViewManager
     Public Shared Sub Initialize(iListView As ListView, iScaleFactor As Single)
 
         ' DPI に応じてスケーリング済みの ImageList を作る
-        Dim ib_ext As New ExtractIconEx("%SystemRoot%\System32\shell32.dll", 3)
+        Dim shell32Icons As New ExtractIconEx("%SystemRoot%\System32\shell32.dll", 3)
         Dim il As New ImageList
         With il
-            .Images.Add(ImageToolkit.ResizeImageHighQuality(ib_ext.LargeIcon.ToBitmap,
+            .Images.Add(ImageToolkit.ResizeImageHighQuality(shell32Icons.LargeIcon.ToBitmap,
                                                             New Size(16 * iScaleFactor,
                                                                      16 * iScaleFactor),
                                                             Drawing2D.InterpolationMode.HighQualityBicubic))
@@ -45,9 +45,9 @@ Public Class ShortcutViewManager
             .Columns.Add("パス", 300, HorizontalAlignment.Left)
 
             '列(ColumnHeader)にTagプロパティにインデックスidを指定
-            For tmph As Integer = 0 To .Columns.Count - 1
-                .Columns(tmph).Tag = tmph
-            Next tmph
+            For columnIndex As Integer = 0 To .Columns.Count - 1
+                .Columns(columnIndex).Tag = columnIndex
+            Next columnIndex
             .SmallImageList = il
             ' This later assignment wins, so the list ends up single-select.
             .MultiSelect = False
@@ -133,10 +133,10 @@ Public Class ShortcutViewManager
 
         With iListView
             If .Items.Count > 0 Then
-                For tmpi As Integer = 0 To .Columns.Count - 1
+                For columnIndex As Integer = 0 To .Columns.Count - 1
                     ' A width of -2 sizes each column to fit both its header and its content.
-                    .Columns(tmpi).Width = -2
-                Next tmpi
+                    .Columns(columnIndex).Width = -2
+                Next columnIndex
             End If
         End With
 

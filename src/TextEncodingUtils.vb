@@ -246,8 +246,8 @@ Module TextEncodingUtils
                 Dim buffer(BUFFER_SIZE - 1) As Char
                 ' Only one Read of up to 4096 chars is examined. An empty file gives an empty
                 ' chunk and all counts stay 0.
-                Dim bytesRead As Integer = sr.Read(buffer, 0, BUFFER_SIZE)
-                Dim chunk As String = New String(buffer, 0, bytesRead)
+                Dim charsRead As Integer = sr.Read(buffer, 0, BUFFER_SIZE)
+                Dim chunk As String = New String(buffer, 0, charsRead)
 
                 ' CRLF also counts toward LF and CR. "a\r\nb\r\n" scores 2/2/2, and the tie goes
                 ' to the first-inserted key, CRLF. "a\nb\n" scores 0/2/0 and gives LF.

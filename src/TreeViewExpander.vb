@@ -194,16 +194,16 @@ Module TreeViewExpander
 
             If parentNode IsNot Nothing Then
                 If Directory.Exists(iPath) Then
-                    Dim parent As New TreeNode(Path.GetFileName(iPath)) With {
+                    Dim folderNode As New TreeNode(Path.GetFileName(iPath)) With {
                         .Tag = iPath,
                         .ImageIndex = 0,
                         .SelectedImageIndex = 0
                     }
-                    parentNode.Nodes.Add(parent)
+                    parentNode.Nodes.Add(folderNode)
                     parentNode.Expand()
                     ' Loads the new folder's existing .md files, so a folder that arrives with
                     ' contents shows them.
-                    LoadDirectory(iPath, parent, "*.md")
+                    LoadDirectory(iPath, folderNode, "*.md")
                 ElseIf File.Exists(iPath) Then
                     If IO.Path.GetExtension(iPath).ToLower() = ".md" AndAlso FindNodeByPath(parentNode.Nodes, iPath) Is Nothing Then
                         Dim node As New System.Windows.Forms.TreeNode(IO.Path.GetFileName(iPath)) With {

@@ -84,10 +84,10 @@ Module WinPos
         Dim rec = If(frm.WindowState = FormWindowState.Normal, frm.Bounds, frm.RestoreBounds)
 
         ' フォームの位置に一番近いスクリーンを取得する
-        Dim cursorScreen = Screen.FromPoint(rec.Location)
+        Dim formScreen = Screen.FromPoint(rec.Location)
         ' 万が一取得できなかった場合、プライマリスクリーンを使用する
-        If cursorScreen Is Nothing Then
-            cursorScreen = Screen.PrimaryScreen
+        If formScreen Is Nothing Then
+            formScreen = Screen.PrimaryScreen
         End If
 
         ' ウィンドウサイズ／位置／状態をiniファイルに保存する
@@ -96,7 +96,7 @@ Module WinPos
         IniFileUtil.SetIniData(iniPath, targetFrmName, "Left", rec.Left.ToString())
         IniFileUtil.SetIniData(iniPath, targetFrmName, "Top", rec.Top.ToString())
         IniFileUtil.SetIniData(iniPath, targetFrmName, "WindowState", frm.WindowState.ToString())
-        IniFileUtil.SetIniData(iniPath, targetFrmName, "ScreenDeviceName", cursorScreen.DeviceName)
+        IniFileUtil.SetIniData(iniPath, targetFrmName, "ScreenDeviceName", formScreen.DeviceName)
     End Sub
 
     Private Function IsVisibleOnAnyScreen(rect As Rectangle) As Boolean
