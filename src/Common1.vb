@@ -146,9 +146,8 @@ Module Common1
         ' Environment.NewLine.
         Select Case key.ToLowerInvariant()
             Case "crlf" : Return vbCrLf
-            ' The Char is widened to a one-character String by the implicit conversion.
-            Case "lf" : Return System.Convert.ToChar(&HA)
-            Case "cr" : Return System.Convert.ToChar(&HD)
+            Case "lf" : Return vbLf
+            Case "cr" : Return vbCr
             Case Else : Return Environment.NewLine
         End Select
     End Function

@@ -211,8 +211,7 @@ Partial Public Class F010_Main
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub CloseToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CloseToolStripMenuItem.Click
-        ' Char 10 is a line feed, so the note appears on a second line.
-        If AppMessageBox.Show($"テキストをクリアします。{Convert.ToChar(10)}※ファイルを開いている場合は閉じます。",
+        If AppMessageBox.Show($"テキストをクリアします。{ControlChars.Lf}※ファイルを開いている場合は閉じます。",
                               APP_TITLE,
                               MessageBoxButtons.OKCancel, MessageBoxIcon.Information) <> DialogResult.OK Then
             Exit Sub

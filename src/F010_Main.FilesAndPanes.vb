@@ -499,9 +499,9 @@ Partial Public Class F010_Main
         ' CRLF must be folded to LF before lone CRs are replaced. Otherwise every CRLF would
         ' become two line breaks. For example, "a\r\nb\rc" becomes "a\nb\nc", and with a CRLF
         ' target it is written as "a\r\nb\r\nc".
-        iText = iText.Replace(vbCrLf, Convert.ToChar(10))
-        iText = iText.Replace(Convert.ToChar(13), Convert.ToChar(10))
-        iText = iText.Replace(Convert.ToChar(10), currentEOL)
+        iText = iText.Replace(vbCrLf, ControlChars.Lf)
+        iText = iText.Replace(ControlChars.Cr, ControlChars.Lf)
+        iText = iText.Replace(ControlChars.Lf, currentEOL)
 
         System.IO.File.WriteAllText(iPath1, iText, currentEncoding)
         TslEncoding.Text = "ENC:" & TextEncodingUtils.getEncodName(currentEncoding)
@@ -521,11 +521,11 @@ Partial Public Class F010_Main
         Using sr As New System.IO.StreamReader(iPath1, currentEncoding)
             iText = sr.ReadToEnd()
             '改行コードをLFに一時統一してからCRとCRLF、CRLFを統一する
-            iText = iText.Replace(vbCrLf, Convert.ToChar(10))
-            iText = iText.Replace(Convert.ToChar(13), Convert.ToChar(10))
+            iText = iText.Replace(vbCrLf, ControlChars.Lf)
+            iText = iText.Replace(ControlChars.Cr, ControlChars.Lf)
             ' The editor always holds Environment.NewLine line breaks. The file's own EOL is kept
             ' in currentEOL for saving.
-            iText = iText.Replace(Convert.ToChar(10), Environment.NewLine)
+            iText = iText.Replace(ControlChars.Lf, Environment.NewLine)
         End Using
 
         Dim oldTxt As String = txtEditor.Text

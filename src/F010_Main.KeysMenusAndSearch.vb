@@ -357,7 +357,7 @@ Partial Public Class F010_Main
             If txtEditor.SelectionLength > 0 Then
                 ' A selection is used as the search term only after leading and trailing CR/LF are
                 ' trimmed. An empty result falls back to the previous SearchWord.
-                selectedWord = txtEditor.SelectedText.TrimStart(Chr(13), Chr(10)).TrimEnd(Chr(13), Chr(10))
+                selectedWord = txtEditor.SelectedText.TrimStart(ControlChars.Cr, ControlChars.Lf).TrimEnd(ControlChars.Cr, ControlChars.Lf)
             End If
             If selectedWord = "" Then
                 selectedWord = SearchWord
@@ -370,8 +370,8 @@ Partial Public Class F010_Main
             ' Options are reloaded from the ini on every open, and FindNextMatch reads
             ' SearchOptions.
             SearchOptions = IniFileUtil.getIniData(tmpIniPath, "Search", "Options1", "0")
-            .chkOption1.Checked = ((SearchOptions And 1) <> 0)      ' ビット1（0x00000001）が立っているときTrue
-            .chkOption2.Checked = ((SearchOptions And 2) <> 0)      ' ビット2（0x00000002）が立っているときTrue
+            .chkOption1.Checked = ((SearchOptions And SearchOptionsFlags.OPT_MatchCase) <> 0)      ' ビット1（0x00000001）が立っているときTrue
+            .chkOption2.Checked = ((SearchOptions And SearchOptionsFlags.OPT_UseRegex) <> 0)      ' ビット2（0x00000002）が立っているときTrue
             'textEditorの選択範囲に改行が複数含まれている場合、Option3をチェックする
             If txtEditor.SelectedText.Length > 0 Then
                 ' Option3 is checked only when CountNewLinesInSelection returns more than 2, and
@@ -385,8 +385,7 @@ Partial Public Class F010_Main
                 .chkOption3.Checked = False
                 .chkOption3.Enabled = False
             End If
-            ' 1073741824 is 0x40000000, bit 30.
-            .chkOption30.Checked = ((SearchOptions And 1073741824) <> 0)
+            .chkOption30.Checked = ((SearchOptions And SearchOptionsFlags.OPT_AutoCloseOnSearchEnd) <> 0)
 
             searchForm.chkOption3.Enabled = (txtEditor.SelectionLength > 0)
             .Show()
@@ -434,13 +433,13 @@ Partial Public Class F010_Main
             searchLength = srcText.Length - searchStart
         End If
 
-        ' Bit 2 selects regex and bit 1 selects case-sensitive matching. With bit 1 clear,
-        ' matching ignores case in both modes.
-        If (SearchOptions And 2) <> 0 Then
+        ' OPT_UseRegex selects regex and OPT_MatchCase selects case-sensitive matching. Without
+        ' OPT_MatchCase, matching ignores case in both modes.
+        If (SearchOptions And SearchOptionsFlags.OPT_UseRegex) <> 0 Then
             '  正規表現
             Dim pattern As String = keyword
             Dim regOptions As RegexOptions = RegexOptions.None
-            If (SearchOptions And 1) = 0 Then
+            If (SearchOptions And SearchOptionsFlags.OPT_MatchCase) = 0 Then
                 regOptions = RegexOptions.IgnoreCase
             End If
 
@@ -464,13 +463,13 @@ Partial Public Class F010_Main
                     End If
                 End If
             Catch ex As ArgumentException
-                AppMessageBox.Show("正規表現が不正です。" & Convert.ToChar(10) & ex.Message, APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                AppMessageBox.Show("正規表現が不正です。" & ControlChars.Lf & ex.Message, APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return False
             End Try
         Else
             '  通常文字列
             Dim comparison As StringComparison = StringComparison.CurrentCulture  '  優先確認
-            If (SearchOptions And 1) = 0 Then
+            If (SearchOptions And SearchOptionsFlags.OPT_MatchCase) = 0 Then
                 ' 大文字小文字無視
                 comparison = StringComparison.CurrentCultureIgnoreCase
             End If
@@ -629,7 +628,7 @@ Partial Public Class F010_Main
         Dim targetLength As Integer = srcText.Length
         ' Bit 4 limits Replace All to the selection, but only when something is selected.
         ' Otherwise the whole text is used.
-        Dim restrictToSelection As Boolean = (SearchOptions And 4) <> 0 AndAlso selLength > 0
+        Dim restrictToSelection As Boolean = (SearchOptions And SearchOptionsFlags.OPT_RestrictToSelection) <> 0 AndAlso selLength > 0
         If restrictToSelection Then
             targetStart = selStart
             targetLength = selLength
@@ -640,11 +639,11 @@ Partial Public Class F010_Main
 
         '  置換処理
         Dim resultText As String
-        If (SearchOptions And 2) <> 0 Then
+        If (SearchOptions And SearchOptionsFlags.OPT_UseRegex) <> 0 Then
             '  正規表現
             Dim pattern As String = strSearch
             Dim regOptions As RegexOptions = RegexOptions.None
-            If (SearchOptions And 1) = 0 Then
+            If (SearchOptions And SearchOptionsFlags.OPT_MatchCase) = 0 Then
                 regOptions = RegexOptions.IgnoreCase
             End If
 
@@ -655,13 +654,13 @@ Partial Public Class F010_Main
                 replaceCount = re.Matches(targetText).Count
                 targetText = re.Replace(targetText, strReplace)
             Catch ex As ArgumentException
-                AppMessageBox.Show("正規表現が不正です。" & Convert.ToChar(10) & ex.Message, APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.None)
+                AppMessageBox.Show("正規表現が不正です。" & ControlChars.Lf & ex.Message, APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.None)
                 Exit Sub
             End Try
         Else
             '  通常文字列
             Dim comparison As StringComparison = StringComparison.CurrentCulture  '  優先確認
-            If (SearchOptions And 1) = 0 Then
+            If (SearchOptions And SearchOptionsFlags.OPT_MatchCase) = 0 Then
                 ' 大文字小文字無視
                 comparison = StringComparison.CurrentCultureIgnoreCase
             End If
@@ -742,7 +741,7 @@ Partial Public Class F010_Main
     End Sub
 
     Private Sub ShowError(msg As String, ex As Exception)
-        AppMessageBox.Show(msg & Convert.ToChar(10) & ex.Message, APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        AppMessageBox.Show(msg & ControlChars.Lf & ex.Message, APP_TITLE, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Sub
 
     Private Sub txtEditor_MouseWheel(sender As Object, e As MouseEventArgs) Handles txtEditor.MouseWheel

@@ -233,29 +233,29 @@ Public Class F031_Edit
         txtPath.Text = txtPath.Text.Trim
 
         If txtName.Text = "" Then
-            ErrMsg = ErrMsg & "・名前を指定してください。" & Convert.ToChar(10)
+            ErrMsg = ErrMsg & "・名前を指定してください。" & ControlChars.Lf
         ElseIf F010.lvwShortcutView.Items.Cast(Of ListViewItem).Any(
         Function(item) item.Text.Equals(txtName.Text, StringComparison.OrdinalIgnoreCase)) Then
             If AddFlg = True Then
-                ErrMsg = ErrMsg & "・この名前は既に登録されています。" & Convert.ToChar(10)
+                ErrMsg = ErrMsg & "・この名前は既に登録されています。" & ControlChars.Lf
             ElseIf Not String.Equals(itemName, txtName.Text, StringComparison.OrdinalIgnoreCase) Then
                 ' Like the duplicate check, the entry's own name is compared ignoring case, so a
                 ' rename that changes only the case is the entry itself.
-                ErrMsg = ErrMsg & "・この名前は既に登録されています。" & Convert.ToChar(10)
+                ErrMsg = ErrMsg & "・この名前は既に登録されています。" & ControlChars.Lf
             End If
         End If
 
         If txtPath.Text = "" Then
-            ErrMsg = ErrMsg & "・パスを指定してください。" & Convert.ToChar(10)
+            ErrMsg = ErrMsg & "・パスを指定してください。" & ControlChars.Lf
         ElseIf cmbType.Text = "file" AndAlso Not IO.File.Exists(txtPath.Text) Then
-            ErrMsg = ErrMsg & "・パスに指定しているファイルが存在しません。" & Convert.ToChar(10)
+            ErrMsg = ErrMsg & "・パスに指定しているファイルが存在しません。" & ControlChars.Lf
         ElseIf cmbType.Text <> "file" AndAlso Not IO.Directory.Exists(txtPath.Text) Then
-            ErrMsg = ErrMsg & "・パスに指定しているフォルダが存在しません。" & Convert.ToChar(10)
+            ErrMsg = ErrMsg & "・パスに指定しているフォルダが存在しません。" & ControlChars.Lf
         End If
 
         ' All errors are gathered first and shown together, one per line.
         If ErrMsg.Length > 0 Then
-            AppMessageBox.Show("下記エラーのため、登録できません。" & Convert.ToChar(10) & ErrMsg,
+            AppMessageBox.Show("下記エラーのため、登録できません。" & ControlChars.Lf & ErrMsg,
                 "エラー", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Exit Sub
         Else

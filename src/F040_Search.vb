@@ -90,15 +90,15 @@ Public Class F040_Search
 
         ' 大文字小文字の区別
         If chkOption1.Checked Then
-            savedOptions = savedOptions Or 1
+            savedOptions = savedOptions Or SearchOptionsFlags.OPT_MatchCase
         End If
         ' 正規表現
         If chkOption2.Checked Then
-            savedOptions = savedOptions Or 2
+            savedOptions = savedOptions Or SearchOptionsFlags.OPT_UseRegex
         End If
         ' 検索、置換後当画面を閉じる
         If chkOption30.Checked Then
-            savedOptions = savedOptions Or 1073741824
+            savedOptions = savedOptions Or SearchOptionsFlags.OPT_AutoCloseOnSearchEnd
         End If
 
         ' INI更新

@@ -91,7 +91,7 @@ Public Class F990_About
             Try
                 Process.Start(New ProcessStartInfo(url) With {.UseShellExecute = True})
             Catch ex As Exception
-                MessageBox.Show("リンクを開けませんでした。" & ChrW(10) & ex.Message)
+                MessageBox.Show("リンクを開けませんでした。" & ControlChars.Lf & ex.Message)
             End Try
         End If
     End Sub

@@ -304,7 +304,7 @@ Public Class PasteAwareTextBox
                 Return
             ' --- Check scrollbar correctly ---
             ' When scroll bar is tracking, moving/repositioning or thumb tracking
-            Case &H114, &H115, &H20A ' WM_HSCROLL, WM_VSCROLL, WM_MOUSEWHEEL
+            Case &H114, WM_VSCROLL, &H20A ' WM_HSCROLL, WM_VSCROLL, WM_MOUSEWHEEL
                 ' Scrolling changes neither the selection nor the text, so the underline is
                 ' repositioned here. It runs after the base call so the positions reflect the new
                 ' scroll offset.
@@ -581,9 +581,9 @@ Public Class PasteAwareTextBox
     ''' </summary>
     Private Function NormalizeNewLine(input As String) As String
         Return input _
-            .Replace(vbCrLf, Convert.ToChar(10)) _
-            .Replace(Convert.ToChar(13), Convert.ToChar(10)) _
-            .Replace(Convert.ToChar(10), Environment.NewLine)
+            .Replace(vbCrLf, ControlChars.Lf) _
+            .Replace(ControlChars.Cr, ControlChars.Lf) _
+            .Replace(ControlChars.Lf, Environment.NewLine)
     End Function
 
     Private Function ConvertToMarkdownTable(
@@ -636,7 +636,7 @@ Public Class PasteAwareTextBox
 
         ' Rows are joined with LF only; HandlePaste converts them to Environment.NewLine
         ' afterwards.
-        Return String.Join(Convert.ToChar(10), mdResult)
+        Return String.Join(ControlChars.Lf, mdResult)
     End Function
 
     Private Function EscapeMarkdownTableCell(value As String) As String
@@ -878,7 +878,7 @@ Public Class PasteAwareTextBox
             End If
             Dim selSegment As String = Me.Text.Substring(startIdx, selLength)
             ' If selection spans multiple lines, don't show underline
-            If selSegment.Contains(Convert.ToChar(13)) OrElse selSegment.Contains(Convert.ToChar(10)) Then
+            If selSegment.Contains(ControlChars.Cr) OrElse selSegment.Contains(ControlChars.Lf) Then
                 selectionUnderline.Visible = False
                 Exit Sub
             End If

@@ -24,9 +24,9 @@ Module EncodingOptions
             Case TextEncodingFlags.CRLF
                 Return Environment.NewLine
             Case TextEncodingFlags.LF
-                Return System.Convert.ToChar(&HA)
+                Return vbLf
             Case TextEncodingFlags.CR
-                Return System.Convert.ToChar(&HD)
+                Return vbCr
             Case Else
                 Return Environment.NewLine
         End Select

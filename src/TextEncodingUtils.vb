@@ -237,8 +237,8 @@ Module TextEncodingUtils
         Const BUFFER_SIZE As Integer = 4096
         Dim newLineCounts As New System.Collections.Generic.Dictionary(Of String, Integer) From {
             {vbCrLf, 0},
-            {CStr(System.Convert.ToChar(10)), 0},                         'LF
-            {CStr(System.Convert.ToChar(13)), 0}                          'CR
+            {vbLf, 0},
+            {vbCr, 0}
         }
 
         Using fs As New System.IO.FileStream(filePath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
@@ -252,8 +252,8 @@ Module TextEncodingUtils
                 ' CRLF also counts toward LF and CR. "a\r\nb\r\n" scores 2/2/2, and the tie goes
                 ' to the first-inserted key, CRLF. "a\nb\n" scores 0/2/0 and gives LF.
                 newLineCounts(vbCrLf) = chunk.Split(New String() {vbCrLf}, System.StringSplitOptions.None).Length - 1
-                newLineCounts(CStr(System.Convert.ToChar(10))) = chunk.Split(New String() {CStr(System.Convert.ToChar(10))}, System.StringSplitOptions.None).Length - 1
-                newLineCounts(CStr(System.Convert.ToChar(13))) = chunk.Split(New String() {CStr(System.Convert.ToChar(13))}, System.StringSplitOptions.None).Length - 1
+                newLineCounts(vbLf) = chunk.Split(New String() {vbLf}, System.StringSplitOptions.None).Length - 1
+                newLineCounts(vbCr) = chunk.Split(New String() {vbCr}, System.StringSplitOptions.None).Length - 1
             End Using
         End Using
 
@@ -267,11 +267,9 @@ Module TextEncodingUtils
         Select Case newline
             Case vbCrLf
                 Return "CRLF(Windows)"
-            ' The Char is compared as a one-character string, matching the keys returned by
-            ' DetectNewLineType.
-            Case System.Convert.ToChar(10) 'LF
+            Case vbLf
                 Return "LF(Unix/Linux/macOS)"
-            Case System.Convert.ToChar(13) 'CR
+            Case vbCr
                 Return "CR(Macintosh)"
             Case Else
                 Return "不明"

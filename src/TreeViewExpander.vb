@@ -65,7 +65,7 @@ Module TreeViewExpander
         ' Under Mono a folder kept with a trailing "\" would give child paths like "/a\/b.md".
         If Path.DirectorySeparatorChar = "/"c Then iRootDir = iRootDir.TrimEnd("\"c)
         If Not IO.Directory.Exists(iRootDir) Then
-            AppMessageBox.Show("パスが無効です。" & Chr(10) & iRootDir, My.Application.Info.AssemblyName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning)
+            AppMessageBox.Show("パスが無効です。" & ControlChars.Lf & iRootDir, My.Application.Info.AssemblyName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning)
             Return False
         End If
 
