@@ -212,8 +212,7 @@ Module Common1
                                                     End If
 
                                                     Console.WriteLine($"ウェブパス変換後: {webPath}")
-                                                    Dim absMarkdown As String = $"![{altText}]({webPath})"
-                                                    Return absMarkdown
+                                                    Return $"![{altText}]({webPath})"
                                                 Catch ex As Exception
                                                     Console.WriteLine($"変換エラー: {ex.Message}")
                                                     Return match.Value

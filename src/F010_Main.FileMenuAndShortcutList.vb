@@ -359,7 +359,7 @@ Partial Public Class F010_Main
         ' Paste.Options is stored as an integer flag set with a default of 1. A value that is not
         ' numeric makes CLng throw.
         editorPasteOptions = CType(CLng(IniFileUtil.GetIniData(IniFileUtil.GetIniPath(), "Markdown", "Paste.Options",
-                                   CLng(1).ToString)), Common1.MarkdownPasteOptionFlags)
+                                   "1")), Common1.MarkdownPasteOptionFlags)
         txtEditor.ConvertMathDelimiter = editorPasteOptions.HasFlag(Common1.MarkdownPasteOptionFlags.ConvertMathDelimiter)
 
         ' Empty history text means no file is open, so the new defaults also apply to the current
@@ -537,8 +537,7 @@ Partial Public Class F010_Main
         ' The extension check ignores case, so .md and .MD both count. Missing files are dropped,
         ' and if none remain nothing happens.
         Dim validFiles As List(Of String) = (From f In iFiles Where Path.GetExtension(f).ToUpper = ".MD" AndAlso IO.File.Exists(f)).ToList
-        Dim current = Application.ExecutablePath
-        Dim selfPath As String = Path.GetFullPath(current)
+        Dim selfPath As String = Path.GetFullPath(Application.ExecutablePath)
 
         ' Only the first valid file opens in this window. Each further file starts another
         ' instance of this executable with that file as its argument.
@@ -839,8 +838,7 @@ Partial Public Class F010_Main
                     End With
                     ' The watcher is paused around this form's own save, as in the reorder path.
                     shortcutWatcher.EnableRaisingEvents = False
-                    Dim SaveFile = Common1.getShortcutPath()
-                    ShortcutViewManager.Save(lvwShortcutView, SaveFile)
+                    ShortcutViewManager.Save(lvwShortcutView, Common1.getShortcutPath())
                     shortcutWatcher.EnableRaisingEvents = True
                 End If
             End With
@@ -863,8 +861,7 @@ Partial Public Class F010_Main
         End With
         ' The watcher is paused around the save, as above.
         shortcutWatcher.EnableRaisingEvents = False
-        Dim SaveFile = Common1.getShortcutPath()
-        ShortcutViewManager.Save(lvwShortcutView, SaveFile)
+        ShortcutViewManager.Save(lvwShortcutView, Common1.getShortcutPath())
         shortcutWatcher.EnableRaisingEvents = True
     End Sub
 #End Region

@@ -123,11 +123,9 @@ Partial Public Class F010_Main
         End If
 
         ' PerMonitorV2 環境の場合，表示スケーリング比を掛けて補正する
-        Dim scale As Single =
-            scaleFactor
         Dim clientPoint As New Point(
-            CInt(x * scale),
-            CInt(y * scale)
+            CInt(x * scaleFactor),
+            CInt(y * scaleFactor)
         )
         Dim screenPoint As Point =
             WebView21.PointToScreen(clientPoint)

@@ -140,8 +140,7 @@ Partial Public Class F010_Main
         ' HTML テーマ（ライト/ダーク）の適用
         Dim htmlThemeName As String = GetEffectiveHtmlThemeName()
         ' data-theme selects the dark variable block below; lang is fixed to ja.
-        Dim htmlTag As String = $"<html lang=""ja"" data-theme=""{htmlThemeName}"">"
-        sb.AppendLine(htmlTag)
+        sb.AppendLine($"<html lang=""ja"" data-theme=""{htmlThemeName}"">")
 
         sb.AppendLine("  <head>")
         sb.AppendLine("    <meta charset=""utf-8"">")

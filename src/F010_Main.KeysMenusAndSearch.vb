@@ -366,10 +366,9 @@ Partial Public Class F010_Main
             ' 検索欄にセット
             .txtSearch1.Text = selectedWord
             .txtSearch2.Text = ReplaceWord
-            Dim tmpIniPath As String = IniFileUtil.GetIniPath()
             ' Options are reloaded from the ini on every open, and FindNextMatch reads
             ' SearchOptions.
-            SearchOptions = IniFileUtil.getIniData(tmpIniPath, "Search", "Options1", "0")
+            SearchOptions = IniFileUtil.getIniData(IniFileUtil.GetIniPath(), "Search", "Options1", "0")
             .chkOption1.Checked = ((SearchOptions And SearchOptionsFlags.OPT_MatchCase) <> 0)      ' ビット1（0x00000001）が立っているときTrue
             .chkOption2.Checked = ((SearchOptions And SearchOptionsFlags.OPT_UseRegex) <> 0)      ' ビット2（0x00000002）が立っているときTrue
             'textEditorの選択範囲に改行が複数含まれている場合、Option3をチェックする
@@ -638,7 +637,6 @@ Partial Public Class F010_Main
         Dim replaceCount As Integer = 0
 
         '  置換処理
-        Dim resultText As String
         If (SearchOptions And SearchOptionsFlags.OPT_UseRegex) <> 0 Then
             '  正規表現
             Dim pattern As String = strSearch
@@ -689,8 +687,7 @@ Partial Public Class F010_Main
             ' it was before Replace All.
             editor.PushUndo()
         End If
-        resultText = srcText.Substring(0, targetStart) & targetText & srcText.Substring(targetStart + targetLength)
-        editor.Text = resultText
+        editor.Text = srcText.Substring(0, targetStart) & targetText & srcText.Substring(targetStart + targetLength)
 
         If replaceCount > 0 Then
             If restrictToSelection Then

@@ -392,14 +392,13 @@ Partial Public Class F010_Main
         AddHandler txtEditor.UndoRedoStateChanged, AddressOf OnUndoRedoStateChanged
         UpdateUndoRedoButtons()
 
-        Dim settings As New AppSettings With {
+        ' This snapshot is taken before the INI watcher starts, so the first change it reports has
+        ' a baseline to compare against.
+        _currentSettings = New AppSettings With {
             .Theme = AppThemeUtil.GetAppTheme(),
             .HighlightTheme = GetValidatedHighlightThemeUrl(),
             .TableStripe = IsTableStripeEnabled()
         }
-        ' This snapshot is taken before the INI watcher starts, so the first change it reports has
-        ' a baseline to compare against.
-        _currentSettings = settings
         StartIniWatcher()
     End Sub
 

@@ -440,8 +440,7 @@ Partial Public Class F010_Main
         ' already exist here.
         shortcutWatcher.EnableRaisingEvents = False
         Try
-            Dim shortcutPath = Common1.getShortcutPath()
-            ShortcutViewManager.Save(lvwShortcutView, shortcutPath)
+            ShortcutViewManager.Save(lvwShortcutView, Common1.getShortcutPath())
         Finally
             shortcutWatcher.EnableRaisingEvents = True
         End Try

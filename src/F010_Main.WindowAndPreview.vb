@@ -79,8 +79,7 @@ Partial Public Class F010_Main
             IniFileUtil.SetIniData(IniFileUtil.GetIniPath(), "HTML", "HighLightJsThemeName", themeFileName)
         End If
 
-        Dim resolved = HighlightJsManager.GetThemeUrl(themeFileName)
-        Return resolved
+        Return HighlightJsManager.GetThemeUrl(themeFileName)
     End Function
 
     Private Sub OnUndoRedoStateChanged(sender As Object, e As EventArgs)

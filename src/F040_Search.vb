@@ -205,10 +205,8 @@ Public Class F040_Search
     ''' Handles the Search button click to initiate a text search.
     ''' </summary>
     Private Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
-        Dim searchText = txtSearch1.Text
-
         'Search Logへ追加
-        AddToHistory(txtSearch1, searchText)
+        AddToHistory(txtSearch1, txtSearch1.Text)
 
         'Indexメンバー設定
         With F010

@@ -27,7 +27,7 @@ Public Class F990_About
         ApplyTheme()
 
         Me.Icon = System.Drawing.Icon.ExtractAssociatedIcon(Application.ExecutablePath)
-        Me.Text = $"About"
+        Me.Text = "About"
         Me.FormBorderStyle = FormBorderStyle.FixedToolWindow ' あるいは FixedSingle
         Me.MaximizeBox = False
         Me.MinimizeBox = False
@@ -40,7 +40,7 @@ Public Class F990_About
             .Image = My.Resources.Logo
         End With
 
-        LbllVar.Text = $"ver.{My.Application.Info.Version.ToString()}"
+        LbllVar.Text = $"ver.{My.Application.Info.Version}"
         ' Must run after Text is set, because AutoSize changes Width. This right-aligns the label
         ' to the title's right edge: 118 + 250 - 26 = 342.
         LbllVar.Left = LblTitle2.Left + LblTitle2.Width - LbllVar.Width

@@ -67,7 +67,7 @@ Module HighlightJsHelper
                         ' タグ名から "v" のプレフィックスを除去してバージョンを取得します
                         Dim tagElement As JsonElement = Nothing
                         If doc.RootElement.TryGetProperty("tag_name", tagElement) Then
-                            Dim tagName As String = doc.RootElement.GetProperty("tag_name").GetString()
+                            Dim tagName As String = tagElement.GetString()
                             ' For example, "v11.9.0" becomes "11.9.0". A tag without a leading "v"
                             ' is returned unchanged.
                             If Not String.IsNullOrEmpty(tagName) AndAlso tagName.StartsWith("v") Then

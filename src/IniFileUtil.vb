@@ -529,7 +529,7 @@ Friend Module IniFileUtil
 
             ' appID ファイルを作成（存在しない場合のみ）
             Dim appIdPath As String = Path.GetDirectoryName(strIniPath)
-            appIdPath = Path.Combine(appIdPath, My.Application.Info.AssemblyName.ToString & ".appid")
+            appIdPath = Path.Combine(appIdPath, My.Application.Info.AssemblyName & ".appid")
             ' The id depends only on the assembly name, so an existing file is not rewritten.
             If Not File.Exists(appIdPath) Then
                 ' The file is written as UTF-16 LE with a BOM.
@@ -650,7 +650,7 @@ Friend Module IniFileUtil
     ''' <returns></returns>
     Private Function GetAppId() As String
         ' Changing the assembly name or this fixed suffix changes the id.
-        Dim input As String = My.Application.Info.AssemblyName.ToString & ":{D70997F0-5152-4C32-83E6-DC6C9D9985C3}"
+        Dim input As String = My.Application.Info.AssemblyName & ":{D70997F0-5152-4C32-83E6-DC6C9D9985C3}"
 
         Using sha256 As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create()
             Dim inputBytes As Byte() = Encoding.UTF8.GetBytes(input)

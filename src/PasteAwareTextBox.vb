@@ -407,8 +407,7 @@ Public Class PasteAwareTextBox
         If clipboardData.GetDataPresent(DataFormats.Html) Then
             Dim html = TryCast(clipboardData.GetData(DataFormats.Html), String)
             If Not String.IsNullOrEmpty(html) Then
-                Dim tableMatch = Regex.IsMatch(html, "<table\b", RegexOptions.IgnoreCase)
-                If tableMatch Then
+                If Regex.IsMatch(html, "<table\b", RegexOptions.IgnoreCase) Then
                     Return True
                 End If
             End If

@@ -20,14 +20,12 @@ Module TextEncodingUtils
                 'UTF-32 BE BOM.
             ElseIf bom(0) = 0 AndAlso bom(1) = 0 AndAlso bom(2) = &HFE AndAlso bom(3) = &HFF Then '&H00, &H00, &HFE, &HFF
                 ' Big-endian and emits a BOM, so getEncodName reports the BOM.
-                Dim utf As System.Text.Encoding = New System.Text.UTF32Encoding(True, True)
-                Return utf
+                Return New System.Text.UTF32Encoding(True, True)
 
                 'UTF-8 BOM.
             ElseIf bom(0) = &HEF AndAlso bom(1) = &HBB AndAlso bom(2) = &HBF Then '&HEF, &HBB, &HBF
                 ' Passing True keeps the BOM preamble, which getEncodName shows as "(BOM付)".
-                Dim utf As System.Text.Encoding = New System.Text.UTF8Encoding(True)
-                Return utf
+                Return New System.Text.UTF8Encoding(True)
 
                 'UTF-16 LE BOM.
             ElseIf bom(0) = &HFF AndAlso bom(1) = &HFE Then '&HFF, &HFE
@@ -259,8 +257,7 @@ Module TextEncodingUtils
 
         ' OrderByDescending is stable, so on equal counts insertion order decides. An empty chunk
         ' returns CRLF.
-        Dim newLine As String = newLineCounts.OrderByDescending(Function(kv) kv.Value).First().Key
-        Return newLine
+        Return newLineCounts.OrderByDescending(Function(kv) kv.Value).First().Key
     End Function
 
     Public Function GetNewLineName(newline As String) As String

@@ -6,14 +6,13 @@ Module UpdateHelper
     ''' 設定ファイルからバージョンチェック周期を取得する。
     ''' </summary>
     Public Function GetUpdateCycle() As Integer
-        Dim MAX_VALUE As Integer = UpdateHelper.MAX_CYCLE_DAYS
         Dim iniPath As String = IniFileUtil.GetIniPath()
         ' Missing, non-numeric or out-of-range values (outside 1 to 30) all read as 1, e.g. "45"
         ' gives 1.
         Dim raw As String = IniFileUtil.GetIniData(iniPath, "VersionCheck", "CycleDays", "1")
         Dim val As Integer = 1
-        If (Integer.TryParse(raw, val) = True) Then
-            If (val < 1) OrElse (val > MAX_VALUE) Then
+        If Integer.TryParse(raw, val) Then
+            If (val < 1) OrElse (val > MAX_CYCLE_DAYS) Then
                 val = 1
             End If
         Else
@@ -26,9 +25,8 @@ Module UpdateHelper
     ''' 設定ファイルにバージョンチェック周期を保存する。
     ''' </summary>
     Public Sub SaveUpdateCycle(days As Integer)
-        Dim MAX_VALUE As Integer = UpdateHelper.MAX_CYCLE_DAYS
         ' Saving clamps instead, so 45 is stored as 30 and 0 as 1.
-        days = Math.Max(1, Math.Min(days, MAX_VALUE))
+        days = Math.Max(1, Math.Min(days, MAX_CYCLE_DAYS))
         Dim iniPath As String = IniFileUtil.GetIniPath()
         IniFileUtil.SetIniData(iniPath, "VersionCheck", "CycleDays", days.ToString())
     End Sub
