@@ -24,15 +24,7 @@ Namespace BRALATO
 Partial Public Class F010_Main
     Inherits System.Windows.Forms.Form
 
-#Region "フィールド変数"
-
-    ' ##### (F0101_対象Markdownファイル.vb) #####
-
-    ' ##### (F0102_MarkDown構成部品.vb) #####
-
-#End Region
-
-#Region "_F0102_MarkDown構成部品.vb"
+#Region "MarkDown構成部品"
 
     Private Function GetCodeLanguageDisplayName(language As String) As String
         If String.IsNullOrWhiteSpace(language) Then Return "Code"

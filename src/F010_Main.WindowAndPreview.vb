@@ -215,7 +215,7 @@ Partial Public Class F010_Main
                         IniFileUtil.SetIniData(IniFileUtil.GetIniPath(), "MD", "FilePath", currentMdFile)
                     End If
                 Else
-                    '存在しないパスならINIシークションを削除しておく
+                    '存在しないパスならINIキーを削除しておく
                     IniFileUtil.DelIniKey(IniFileUtil.GetIniPath(), "MD", "FilePath")
                 End If
 

@@ -208,7 +208,7 @@ Partial Public Class F010_Main
     ''' FileSystemWatcher raises its events on worker threads unless SynchronizingObject is set, and
     ''' a single save can raise more than one Changed event.
     ''' </summary>
-    Private shortcutWatcher As FileSystemWatcher  ' shortcut.iniの変更を監視
+    Private shortcutWatcher As FileSystemWatcher  ' shortcuts.xmlの変更を監視
     Private iniWatcher As FileSystemWatcher  ' yms.iniの変更を監視
     ''' <summary>
     ''' Elapsed on a System.Timers.Timer fires on a thread-pool thread unless SynchronizingObject is

@@ -63,7 +63,7 @@ Public Class F031_Edit
     End Sub
     Private Sub F031_Edit_Load(sender As Object, e As EventArgs) _
         Handles MyBase.Load
-        'ExtractIconEx構造体を生成
+        'ExtractIconExを生成
         Dim shell32Icons As New ExtractIconEx("%SystemRoot%\System32\shell32.dll", 3)
 
         '★現在のテーマを取得

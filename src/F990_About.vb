@@ -72,7 +72,7 @@ Public Class F990_About
         ' line in the new colour.
         Dim lineColor As Color = If(Not AppThemeUtil.IsEffectiveDark, Color.Black, Color.White)
 
-        ' Panel1 に川営業バーのような線を描く
+        ' Panel1 にタイトル下の区切り線を描く
         Using linePen As New Pen(lineColor, 3)
             linePen.StartCap = LineCap.Round
             linePen.EndCap = LineCap.Round
@@ -101,7 +101,7 @@ Public Class F990_About
 
         If systemTheme Then
             ' 明示的に SystemEvents からの通知の場合のみ IsWindowsDarkMode を使う
-            ' (通常の起動時やテーマ切替（Home.themeToLight 等）では常に F1_Home のテーマを尊重する)
+            ' (通常の起動時やテーマ切替では常にアプリ設定のテーマを尊重する)
             AppThemeUtil.ReadThemeFromIni()
             isDark = AppThemeUtil.IsWindowsDarkMode()
         End If

@@ -337,7 +337,7 @@ Public Module HighlightJsManager
         Dim successCount As Integer = 0
         Dim failedFiles As New List(Of String)()
 
-        ' Individual file search on first startup
+        ' Individual file download on first startup
         For Each fileName As String In RequiredFiles
             Dim localPath As String =
             Path.Combine(GetHighlightScriptRootPath(), fileName)

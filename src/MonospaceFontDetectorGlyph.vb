@@ -3,7 +3,7 @@ Imports System.Windows.Media
 
 Namespace BRALATO
 ''' <summary>
-''' モノスペースフォントを列挙する for WPFのフォントレンダリングを用いて
+''' モノスペースフォントを列挙する。WPFのフォントレンダリングを用いて
 ''' （GDI+を使わないのでアプリケーション起動中にフォントをインストールしても反映される）
 ''' </summary>
 Public Class MonospaceFontDetectorGlyph

@@ -253,7 +253,7 @@ Public Class PasteAwareTextBox
         MyBase.OnMouseUp(e)
         CheckSelectionChanged()
         If e.Button = MouseButtons.Right AndAlso AlternateContextMenu IsNot Nothing Then
-            ' Save pos and acctivate tagged menu
+            ' Save pos and activate tagged menu
             Dim pos As Point = e.Location
             UpdateContextMenuItems(AlternateContextMenu)
             AlternateContextMenu.Show(Me, pos)
@@ -280,7 +280,7 @@ Public Class PasteAwareTextBox
     End Sub
 
     Private Sub CheckSelectionChanged()
-        ' Only raise an event is the selection actually changed.
+        ' Only raise an event if the selection actually changed.
         If SelectionStart <> lastSelectionStart OrElse SelectionLength <> lastSelectionLength Then
             lastSelectionStart = SelectionStart
             lastSelectionLength = SelectionLength
@@ -290,14 +290,14 @@ Public Class PasteAwareTextBox
 
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         Select Case m.Msg
-            ' --- Don use paste from TexBox ---
+            ' --- Don't use paste from TextBox ---
             ' Simulated from user override
             Case &H302 'WM_PASTE
                 ' WM_PASTE never reaches the base control, so every paste goes through HandlePaste
                 ' and the custom history. Holding Shift skips table and math conversion.
                 Dim skipMarkdown As Boolean = (ModifierKeys And Keys.Shift) = Keys.Shift
                 HandlePaste(skipMarkdown)
-            ' Don open system default contextmenu
+            ' Don't open system default contextmenu
             Case &H7B 'WM_CONTEXTMENU
                 ' WM_CONTEXTMENU is swallowed without calling the base, so the built-in menu never
                 ' opens. AlternateContextMenu is shown only on a right-button mouse up.
@@ -317,7 +317,7 @@ Public Class PasteAwareTextBox
     End Sub
 
     ''' <summary>
-    ''' Copy from Clipboard ang convert to Markdown sheet if possible
+    ''' Copy from Clipboard and convert to Markdown sheet if possible
     ''' </summary>
     ''' <param name="skipMarkdown">Ctrl+Shift+V</param>
     Private Sub HandlePaste(Optional skipMarkdown As Boolean = False)
@@ -348,13 +348,13 @@ Public Class PasteAwareTextBox
             Else
                 baseText = clipText
             End If
-            ' Normalize newline to match TexBox
+            ' Normalize newline to match TextBox
             baseText = NormalizeNewLine(baseText)
 
             ' In a .NET replacement string, "$$" is a literal "$". So "$$$$$1$$$$" wraps group 1
             ' in "$$", and \[x\] becomes $$x$$. Singleline lets the lazy group span lines.
             If Not skipMarkdown AndAlso ConvertMathDelimiter Then
-                ' With Markdown engine than can handle $$ is mathjax like, the old one with \[]\ can't normal show with cell like latex table
+                ' With Markdown engine that can handle $$ is mathjax like, the old one with \[]\ can't normal show with cell like latex table
                 baseText = Regex.Replace(baseText, "\\\[(.*?)\\\]", "$$$$$1$$$$", RegexOptions.Singleline)
             End If
 
@@ -374,12 +374,12 @@ Public Class PasteAwareTextBox
     End Sub
 
     ''' <summary>
-    ''' Detects whether the current clipboard data likely came from a spreadhsheet.
+    ''' Detects whether the current clipboard data likely came from a spreadsheet.
     ''' </summary>
     Private Function IsSpreadsheetClipboard(clipboardData As IDataObject, pastedText As String) As Boolean
         If clipboardData Is Nothing Then Return False
 
-        ' First, require tab charchater in text
+        ' First, require tab character in text
         ' Least excel can use double RTF or HTML format "table" tag
         If String.IsNullOrEmpty(pastedText) OrElse Not pastedText.Contains(vbTab) Then
             Return False
@@ -389,7 +389,7 @@ Public Class PasteAwareTextBox
         ' convert to. Names are compared in lower case.
         Dim formats = clipboardData.GetFormats(False)
 
-        ' Excex use or "Biff" for .XLS, ".Biff12" for .XLSX
+        ' Excel uses "Biff8" for .XLS, "Biff12" for .XLSX
         For Each fmt In formats
             Dim f As String = fmt.ToLowerInvariant
             If f = "biff8" OrElse f = "biff12" OrElse f = "xml spreadsheet" Then
@@ -717,7 +717,7 @@ Public Class PasteAwareTextBox
                     grid.Add(currentRow.ToArray())
                     currentRow.Clear()
                     atCellStart = True
-                    ' Swollow CRLF if exist
+                    ' Swallow CRLF if present
                     If ch = ControlChars.Cr AndAlso i + 1 < tsvText.Length AndAlso tsvText(i + 1) = ControlChars.Lf Then
                         ' CR LF counts as one row break. A lone CR or LF also ends a row.
                         i += 1

@@ -4,7 +4,7 @@ Module PathAscender
     ''' 有効なディレクトリを探す関数
     ''' </summary>
     ''' <param name="primaryPath">優先的に使用されるパス</param>
-    ''' <param name="fallbackPath">primary_pathが無効であった場合に使用されるパス</param>
+    ''' <param name="fallbackPath">primaryPathが無効であった場合に使用されるパス</param>
     Public Function ResolveValidDirectory(primaryPath As String, Optional fallbackPath As String = Nothing) As String
 
         '★優先パスをチェック
@@ -26,7 +26,7 @@ Module PathAscender
     End Function
 
     ''' <summary>
-    ''' 指定パスから親ディレクトリに向かってeistするディレクトリがあるか探す関数
+    ''' 指定パスから親ディレクトリに向かって存在するディレクトリがあるか探す関数
     ''' </summary>
     ''' <param name="iPath">iniファイルに設定されているパス</param>
     ''' <returns>有効なディレクトリが見つかればそのパス、なければNothing</returns>

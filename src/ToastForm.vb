@@ -108,7 +108,7 @@ Public Class ToastForm
         End Select
     End Sub
 
-    ' Toastの位置を設定 (frmMainの右下)
+    ' Toastの位置を設定 (baseFormの右下)
     Public Sub UpdatePosition(baseForm As Form)
         ' Uses the toast's current size, so call it after the toast has been sized.
         Dim posX As Integer = baseForm.Left + baseForm.Width - Me.Width - 20

@@ -7,7 +7,7 @@ Module WebSourceHelper
     ''' 非同期でJS系のwebリソースを初期化する
     ''' </summary>
     Public Async Function InitializeWebSourcesAsync() As Task
-        ' KCSE-08 R2: WebSourceをdataフォルダへ移行した初回はフォールバックから補完する。
+        ' WebSourceをdataフォルダへ移行した初回はフォールバックから補完する。
         Try
             ' Restore failures are swallowed so that highlight.js and MathJax initialization still
             ' runs.
