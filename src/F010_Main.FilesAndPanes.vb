@@ -563,7 +563,7 @@ Partial Public Class F010_Main
     End Sub
 
     Private Sub ChangeLeftView(iView As Boolean)
-        If iView = True Then
+        If iView Then
             Splitter1.Visible = True
             ' The editor is reshown only if the editor view itself is still expanded.
             If BtnEditorView.Text = "<<<" Then
@@ -606,7 +606,7 @@ Partial Public Class F010_Main
     End Sub
 
     Private Sub ChangeTreeView(iView As Boolean)
-        If iView = True Then
+        If iView Then
             Splitter2.Visible = True
             Panel10.Visible = True
             Panel11.Width = treeWidth
@@ -656,7 +656,6 @@ Partial Public Class F010_Main
             Panel11.Width = treeWidth
             BtnEditorView.Text = "<<<"
             BtnTreeView.Visible = True
-            Panel11.Dock = DockStyle.Left
         Else
             ' With the editor hidden, the tree panel fills the space, so the tree toggle is hidden
             ' as well.
@@ -668,7 +667,6 @@ Partial Public Class F010_Main
             BtnTreeView.Visible = False
 
             BtnEditorView.Text = ">>>"
-            BtnTreeView.Visible = False
             Panel11.Dock = DockStyle.Fill
         End If
     End Sub

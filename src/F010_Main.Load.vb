@@ -15,9 +15,6 @@ Partial Public Class F010_Main
         ' 0.2.11 Console用
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
 
-        ' 0.2.7変更？
-        Dim cnv As New ImageConverter()
-
         ' コマンドライン引数（このインスタンスへのファイル起動）
         Dim cmdLine As String() = System.Environment.GetCommandLineArgs()
 
@@ -238,7 +235,6 @@ Partial Public Class F010_Main
         imageList1.ImageSize = New Size(16 * scaleFactor, 16 * scaleFactor)
         TreeView1.HideSelection = False
         TreeView1.ImageList = imageList1
-        TreeView1.HideSelection = False
 
         CmbHistory.DropDownStyle = ComboBoxStyle.DropDownList
         Panel1.Height = MenuStrip1.Height

@@ -504,9 +504,6 @@ Partial Public Class F010_Main
                         End If
                         Dim plainText = textElement.GetString()
                         plainText = Common1.NormalizeToCrLf(plainText)
-                        If plainText IsNot Nothing Then
-                            plainText = Common1.NormalizeToCrLf(plainText)
-                        End If
                         Dim html = htmlElement.GetString()
                         ' The clipboard Html format expects a header with offsets, so raw markup
                         ' is converted before SetData.

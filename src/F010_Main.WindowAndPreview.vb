@@ -157,9 +157,7 @@ Partial Public Class F010_Main
             ' panel has shrunk to just its button plus splitter.
             If (Me.Width <= leftWidth OrElse Panel5.Width <= BtnLeftView.Width + Splitter1.Width) Then
                 leftWidth = 365 ' 最低幅にリセット
-                If Splitter1.Visible Then
-                    Panel5.Width = leftWidth
-                End If
+                Panel5.Width = leftWidth
             End If
         End If
 
@@ -169,17 +167,13 @@ Partial Public Class F010_Main
                 ' The tree keeps 45% of its width when it would not fit. For example, 400 becomes
                 ' 180.
                 treeWidth = CType(treeWidth * 0.45, Integer)
-                If Splitter2.Visible Then
-                    Panel11.Width = treeWidth
-                End If
+                Panel11.Width = treeWidth
             Else
                 If Panel11.Width <= BtnTreeView.Width + Splitter2.Width Then
                     ' A collapsed tree is reopened at 45% of the left panel. For example, 365
                     ' gives 164.
                     treeWidth = CType(leftWidth * 0.45, Integer)
-                    If Splitter2.Visible Then
-                        Panel11.Width = treeWidth
-                    End If
+                    Panel11.Width = treeWidth
                 End If
             End If
         End If

@@ -300,8 +300,6 @@ Public Class F031_Edit
             useDark = AppThemeUtil.IsWindowsDarkMode()
         End If
 
-        Me.BackColor = Me.BackColor
-        Me.ForeColor = Me.ForeColor
         '★テーマ適用
         AppThemeUtil.ApplyTheme(Me, useDark)
 

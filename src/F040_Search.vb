@@ -419,8 +419,6 @@ Public Class F040_Search
 
         'タブ
         tabSearch.IsDarkMode = isDarkMode
-        Me.BackColor = Me.BackColor
-        Me.ForeColor = Me.ForeColor
 
         ' テーマ再適用
         AppThemeUtil.ApplyTheme(Me, isDarkMode)

@@ -107,8 +107,6 @@ Public Class F990_About
         End If
 
         ' フォーム自体にテーマを適用
-        Me.BackColor = Me.BackColor
-        Me.ForeColor = Me.ForeColor
         AppThemeUtil.ApplyTheme(Me, isDark)
     End Sub
 

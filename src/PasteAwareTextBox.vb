@@ -152,16 +152,14 @@ Public Class PasteAwareTextBox
 
                 ' Ctrl+| inserts the yen sign
                 Case Keys.OemPipe
-                    If e.Control Then
-                        InsertYenSymbol()
-                        e.Handled = True
-                        e.SuppressKeyPress = True
+                    InsertYenSymbol()
+                    e.Handled = True
+                    e.SuppressKeyPress = True
 
-                        ' Restart grouping
-                        lastEditTime = DateTime.MinValue
+                    ' Restart grouping
+                    lastEditTime = DateTime.MinValue
 
-                        Return
-                    End If
+                    Return
 
             End Select
         End If
@@ -986,13 +984,7 @@ Public Class PasteAwareTextBox
 
     ' just pass key handling to base handling
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Select Case keyData
-            Case Keys.PageUp, Keys.PageDown
-                ' Ignore page scrolling
-                Return MyBase.ProcessCmdKey(msg, keyData)
-            Case Else
-                Return MyBase.ProcessCmdKey(msg, keyData)
-        End Select
+        Return MyBase.ProcessCmdKey(msg, keyData)
     End Function
 
 End Class

@@ -58,7 +58,7 @@ Public Class ShortcutViewManager
     ''' Matches by the original name when one is given, otherwise by the new name. The first row
     ''' whose Text matches is renamed in place, and a new row is added only when nothing matches.
     ''' </summary>
-    Public Shared Sub AddOrUpdate(iListView As Listview, iName As String, iPath As String, iType As String, iOriginalName As String)
+    Public Shared Sub AddOrUpdate(iListView As ListView, iName As String, iPath As String, iType As String, iOriginalName As String)
         '' 元名が指定されているなら、それで検索する。
         '' 元名が指定されていないなら、新名で検索する
         Dim targetitem As ListViewItem = Nothing
@@ -97,7 +97,7 @@ Public Class ShortcutViewManager
 
     End Sub
 
-    Public Shared Sub RemoveSelectedItem(iListView As Listview)
+    Public Shared Sub RemoveSelectedItem(iListView As ListView)
         If iListView.SelectedItems.Count > 0 Then
             For Each item As ListViewItem In iListView.SelectedItems
                 iListView.Items.Remove(item)
