@@ -3,13 +3,10 @@ Option Infer On
 Option Strict On
 
 Imports System.ComponentModel
-Imports System.Diagnostics.Metrics
 Imports System.Drawing.Printing
 Imports System.IO
 Imports System.Net.Mail
-Imports System.Reflection.Metadata
 Imports System.Runtime.InteropServices
-Imports System.Runtime.Intrinsics
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.Json
