@@ -111,9 +111,9 @@ Partial Public Class F010_Main
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, keyData As System.Windows.Forms.Keys) As Boolean
 
-        Dim textInputTypeNames As String()
+        Dim textAvoids As String()
 
-        textInputTypeNames = New String() {
+        textAvoids = New String() {
             GetType(System.Windows.Forms.TextBox).FullName,
             GetType(System.Windows.Forms.RichTextBox).FullName,
             GetType(System.Windows.Forms.MaskedTextBox).FullName,
@@ -126,7 +126,7 @@ Partial Public Class F010_Main
         ' controls fall through to normal focus movement.
         If keyData = Keys.Tab Then
             ' Tab を検知した場合の処理
-            If textInputTypeNames.Contains(Me.ActiveControl?.GetType()?.FullName, StringComparer.Ordinal) = False Then
+            If textAvoids.Contains(Me.ActiveControl?.GetType()?.FullName, StringComparer.Ordinal) = False Then
             Else
 
                 If TypeOf Me.ActiveControl Is TextBoxBase Then
